@@ -1,0 +1,65 @@
+Partial Class FrmMain
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents OutLED2 As System.Windows.Forms.PictureBox
+    Friend WithEvents OutLED1 As System.Windows.Forms.PictureBox
+    Friend WithEvents Label17 As System.Windows.Forms.Label
+    Friend WithEvents ComboLEDOut As System.Windows.Forms.ComboBox
+    Friend WithEvents IndicatorGreen As System.Windows.Forms.PictureBox
+    Friend WithEvents Label26 As System.Windows.Forms.Label
+    Friend WithEvents Label25 As System.Windows.Forms.Label
+    Friend WithEvents Label24 As System.Windows.Forms.Label
+    Friend WithEvents Label23 As System.Windows.Forms.Label
+    Friend WithEvents Label22 As System.Windows.Forms.Label
+    Friend WithEvents Label21 As System.Windows.Forms.Label
+    Friend WithEvents Label20 As System.Windows.Forms.Label
+    Friend WithEvents Label19 As System.Windows.Forms.Label
+    Friend WithEvents Label18 As System.Windows.Forms.Label
+    Friend WithEvents Button3 As System.Windows.Forms.Button
+    Friend WithEvents ButtonDir As System.Windows.Forms.Button
+    Friend WithEvents BackgroundWorkerMySql As System.ComponentModel.BackgroundWorker
+    Friend WithEvents TimerMySql As System.Windows.Forms.Timer
+    Friend WithEvents Terminal As System.Windows.Forms.TabPage
+    Friend WithEvents TerminalEnable As System.Windows.Forms.CheckBox
+    Friend WithEvents ButtonOpenTerminal As System.Windows.Forms.Button
+    Friend WithEvents LedSigns As System.Windows.Forms.TabPage
+    Friend WithEvents GroupBox2 As System.Windows.Forms.GroupBox
+    Friend WithEvents ButtonTestDisplay As System.Windows.Forms.Button
+    Friend WithEvents Label27 As System.Windows.Forms.Label
+    Friend WithEvents Label29 As System.Windows.Forms.Label
+    Friend WithEvents ButtonSetDisplay As System.Windows.Forms.Button
+    Friend WithEvents TextBoxNewAdd As System.Windows.Forms.TextBox
+    Friend WithEvents TextBoxAdd As System.Windows.Forms.TextBox
+    Friend WithEvents GroupSigns As System.Windows.Forms.GroupBox
+    Friend WithEvents DataGridDisplays As System.Windows.Forms.DataGridView
+    Friend WithEvents BtnSaveDisplays As System.Windows.Forms.Button
+    Friend WithEvents Enable As System.Windows.Forms.DataGridViewCheckBoxColumn
+    Friend WithEvents Address As System.Windows.Forms.DataGridViewComboBoxColumn
+    Friend WithEvents Tank As System.Windows.Forms.DataGridViewComboBoxColumn
+    Friend WithEvents Display As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents ButClearTableSigns As System.Windows.Forms.Button
+    Friend WithEvents TextBoxTest As System.Windows.Forms.TextBox
+    Friend WithEvents Label30 As System.Windows.Forms.Label
+    Friend WithEvents Label28 As System.Windows.Forms.Label
+    Friend WithEvents LabelDataIn As System.Windows.Forms.Label
+    Friend WithEvents LabelDataOut As System.Windows.Forms.Label
+    Public WithEvents ButtPassword As System.Windows.Forms.Button
+    Friend WithEvents CheckPointCheck As System.Windows.Forms.CheckBox
+    Friend WithEvents TimerStopwatchReader As System.Windows.Forms.Timer
+    Friend WithEvents GroupTempReader As System.Windows.Forms.GroupBox
+    Friend WithEvents Label31 As System.Windows.Forms.Label
+    Friend WithEvents ButtReadTemp As System.Windows.Forms.Button
+    Friend WithEvents TextBoxTempAddr As System.Windows.Forms.TextBox
+    Friend WithEvents CheckDataMonitor As System.Windows.Forms.CheckBox
+    Friend WithEvents Attendance As System.Windows.Forms.TabPage
+    Friend WithEvents AppHost As System.Windows.Forms.TextBox
+    Friend WithEvents CheckAttendance As System.Windows.Forms.CheckBox
+    Friend WithEvents Label32 As System.Windows.Forms.Label
+    Friend WithEvents ListEmployee As System.Windows.Forms.ListBox
+    Friend WithEvents GetRefresh As System.Windows.Forms.Button
+    Friend WithEvents TestButt As System.Windows.Forms.Button
+    Friend WithEvents CheckGetRFID As System.Windows.Forms.CheckBox
+    Friend WithEvents GetRFIDTextBox As System.Windows.Forms.TextBox
+    Public WithEvents NotifyIcon1 As System.Windows.Forms.NotifyIcon
+
+End Class
