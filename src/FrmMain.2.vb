@@ -253,6 +253,45 @@ Partial Public Class FrmMain
 
     End Sub
 
+    Private Sub Button_Test_Click(sender As Object, e As EventArgs) Handles Button_Test.Click
+
+        'Polls the reader at TextBox_Addr; any valid reply means it is there
+        SendSerial(Chr(1) & "U" & Chr(170) & Format(CInt(TextBox_Addr.Text), "00") & Chr(161) & Chr(4))
+
+        If Received_Answer(17, 300) <> "No Anwer..." Then
+            ToolStripStatusLabel1.Text = "Response OK!"
+            ToolStripStatusLabel1.BackColor = Color.MediumSpringGreen
+        Else
+            ToolStripStatusLabel1.Text = "No response..."
+            ToolStripStatusLabel1.BackColor = Color.Red
+        End If
+
+    End Sub
+
+    Private Sub ButtonReset_Click(sender As Object, e As EventArgs) Handles ButtonReset.Click
+
+        'Close the USB converters; TimerFTDI finds and opens them anew
+        CloseDevice(lngHandle_terminal)
+        CloseDevice(lngHandle_InReader)
+        lngHandle_terminal = Nothing
+        lngHandle_InReader = Nothing
+
+        ToolStripUSB.Image = My.Resources.ledCornerRed
+        InReaderLED.Image = My.Resources.ledCornerRed
+        WriteLongMessage("USB Converter", "Reset")
+
+    End Sub
+
+    '*****************************************************************
+    '*** Shows Text on line Line (1 or 2) of a reader's display
+    '*****************************************************************
+    Public Function SendMessageToReader(Reader As Integer, Line As Integer, Text As String) As Boolean
+
+        SendSerial(Chr(1) & "U" & Chr(170) & Format(Reader, "00") & Chr(162) & Line & Strings.Left(Text, 16) & Chr(4))
+        Return TerminalAnswerOK(Reader)
+
+    End Function
+
     Private Sub CheckReader_Checked(sender As Object, e As EventArgs)
 
         Dim intCount As Integer
@@ -329,6 +368,7 @@ Partial Public Class FrmMain
 
             Do Until FueloBuffer.Contains("%")
                 Application.DoEvents()
+                If SerialFuelomat.BytesToRead > 0 Then SerialFuelomat_DataReceived(SerialFuelomat, Nothing)
                 If FmWatch.Elapsed.Seconds > TimeOut Then GoTo OUTTIME
             Loop
 
@@ -347,6 +387,7 @@ Partial Public Class FrmMain
 
             Do Until FueloBuffer.Contains("Ok;")
                 Application.DoEvents()
+                If SerialFuelomat.BytesToRead > 0 Then SerialFuelomat_DataReceived(SerialFuelomat, Nothing)
                 If FmWatch.Elapsed.Seconds > TimeOut Then GoTo OUTTIME
             Loop
 
@@ -365,6 +406,7 @@ Partial Public Class FrmMain
 
             Do Until FueloBuffer.StartsWith("STATUS00") AndAlso FueloBuffer.EndsWith(";")
                 Application.DoEvents()
+                If SerialFuelomat.BytesToRead > 0 Then SerialFuelomat_DataReceived(SerialFuelomat, Nothing)
                 If FmWatch.Elapsed.Seconds > TimeOut Then GoTo OUTTIME
             Loop
 
@@ -397,6 +439,7 @@ Partial Public Class FrmMain
                     Do Until FueloBuffer.Length >= 75 AndAlso FueloBuffer.EndsWith(";")
 
                         Application.DoEvents()
+                        If SerialFuelomat.BytesToRead > 0 Then SerialFuelomat_DataReceived(SerialFuelomat, Nothing)
 
                         If FmWatch.Elapsed.Seconds > TimeOut Then GoTo OUTTIME
 
@@ -438,6 +481,7 @@ FINISH:
 
                 Do Until FueloBuffer.Contains("?;")
                     Application.DoEvents()
+                    If SerialFuelomat.BytesToRead > 0 Then SerialFuelomat_DataReceived(SerialFuelomat, Nothing)
                     If FmWatch.Elapsed.Seconds > TimeOut Then GoTo OUTTIME
                 Loop
 
@@ -456,6 +500,7 @@ FINISH:
 
                 Do Until FueloBuffer.Contains("ERASED.;")
                     Application.DoEvents()
+                    If SerialFuelomat.BytesToRead > 0 Then SerialFuelomat_DataReceived(SerialFuelomat, Nothing)
                     If FmWatch.Elapsed.Seconds > TimeOut Then GoTo OUTTIME
                 Loop
 
@@ -663,6 +708,130 @@ OUTTIME:
             End If
         End If
 
+
+    End Sub
+
+    '*****************************************************************
+    '*** Reader scanning: cards and keys to the console
+    '*****************************************************************
+
+    Private Sub BackgroundWorker1_DoWork(sender As Object, e As DoWorkEventArgs) Handles BackgroundWorker1.DoWork
+
+        'Each result holds the reader, the card or key, and whether it is a card
+        Dim found As New List(Of Tuple(Of Integer, String, Boolean))
+
+        If CheckScanEnable.Checked AndAlso lngHandle_terminal <> Nothing Then
+            For reader = 1 To checkReader.Count
+                If (CheckMultiReader.Checked AndAlso checkReader(reader - 1).Checked) OrElse (Not CheckMultiReader.Checked AndAlso reader = 1) Then
+
+                    Dim answer As String = Nothing
+                    Dim ReaderNr As Integer = reader
+                    Invoke(New WriteTextSafe(Sub() answer = PollReader(ReaderNr)))
+
+                    If Mid(answer, 5, 1) = "C" Then
+                        'A card kept on the reader is sent once
+                        Dim card As String = Mid(answer, 6, 10)
+                        If Got_RFID(reader - 1) <> card OrElse Now.Subtract(LastRFIDTime(reader - 1)).TotalSeconds > 3 Then
+                            found.Add(Tuple.Create(reader, card, True))
+                        End If
+                        Got_RFID(reader - 1) = card
+                        LastRFIDTime(reader - 1) = Now
+                    ElseIf Mid(answer, 5, 1) = "K" AndAlso ConverPressedKey(CInt(Val(Mid(answer, 6, 10)))) IsNot Nothing Then
+                        found.Add(Tuple.Create(reader, ConverPressedKey(CInt(Val(Mid(answer, 6, 10)))), False))
+                    End If
+
+                End If
+            Next
+        End If
+
+        'Desk reader: ten characters and CR LF for each card
+        If lngHandle_InReader <> Nothing Then
+            Dim line As String = Space(12)
+            Dim received As Long
+            ReadData(CLng(lngHandle_InReader), line, Len(line), received)
+            If received = 12 Then found.Add(Tuple.Create(1, Strings.Left(line, 10), True))
+        End If
+
+        ' Listen to Fulomat buffer
+        If lngHandle_Fulomat <> Nothing Then
+            Dim waiting As Integer
+            If FT_GetQueueStatus(lngHandle_Fulomat, waiting) = 0 AndAlso waiting > 0 Then FueloBuffer &= FMSerialGet(waiting)
+        End If
+
+        e.Result = found
+
+    End Sub
+
+    'Runs on the UI thread; no relays are cleared while the reader answers
+    Private Function PollReader(Reader As Integer) As String
+
+        If Terminal_USB_Busy Then Return Nothing
+        Terminal_USB_Busy = True
+        TimerStopwatchReader.Stop()
+
+        SendSerial(Chr(1) & "U" & Chr(170) & Format(Reader, "00") & Chr(161) & Chr(4))
+        PollReader = Received_Answer(17, 100)
+
+        TimerStopwatchReader.Start()
+        Terminal_USB_Busy = False
+
+    End Function
+
+    Private Sub BackgroundWorker1_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs) Handles BackgroundWorker1.RunWorkerCompleted
+
+        If e.Error IsNot Nothing Then
+            WriteLongMessage("Reader", e.Error.Message)
+            Exit Sub
+        End If
+
+        For Each found As Tuple(Of Integer, String, Boolean) In e.Result
+            WriteLongMessage("Reader " & found.Item1, found.Item2)
+
+            If CheckAttendance.Checked AndAlso found.Item3 AndAlso emploees.Exists(Function(x) x.em_rfid = found.Item2) Then
+                EmployeeCard(found.Item2, found.Item1)
+            Else
+                If CheckAttendance.Checked AndAlso found.Item3 Then WriteLongMessage("Attendance", "No employee has card " & found.Item2)
+                Send_Key_to_Console(found.Item2, found.Item1)
+            End If
+        Next
+
+    End Sub
+
+    Public Sub Send_Key_to_Console(Key As String, Reader As Integer)
+
+        Dim Msg As String = "<key><reader>" & Reader & "</reader><value>" & Key & "</value></key>"
+        Send_TCP_Message(Msg)
+        WriteLongMessage("Console Server", "Sent " & Msg)
+
+    End Sub
+
+    '*****************************************************************
+    '*** Attendance: an employee's card checks in, or out the next time
+    '*****************************************************************
+    Private Sub EmployeeCard(Card As String, Reader As Integer)
+
+        Dim Emlp As emploee = emploees.Find(Function(x) x.em_rfid = Card)
+
+        Emlp.working = Not Emlp.working
+        If Emlp.working Then
+            Emlp.in_time = Now
+            Emlp.LCDLine1 = "Hello " & Emlp.first_name
+        Else
+            Emlp.out_time = Now
+            Emlp.LCDLine1 = "Bye " & Emlp.first_name
+        End If
+
+        'The greeting goes to the reader's display through Timer1_Tick
+        Emlp.LastReader = Reader
+        Emlp.LCDmessage = True
+        WriteLongMessage("Attendance", Emlp.first_name & " " & Emlp.last_name & If(Emlp.working, " in", " out"))
+
+        DoLiveWorkList()
+        If Emlp.working Then
+            WebSerice.GetConnection("live_working", Card)
+        Else
+            WebSerice.GetConnection("add_attendance", Card)
+        End If
 
     End Sub
 

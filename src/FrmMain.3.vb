@@ -238,6 +238,124 @@ Partial Public Class FrmMain
         End If
     End Sub
 
+    '*****************************************************************
+    '*** Console server link
+    '*****************************************************************
+
+    Private Sub Connect_server()
+
+        If BackgroundWorker2.IsBusy Then Exit Sub
+        BackgroundWorker2_type = "connect_server"
+        BackgroundWorker2.WorkerSupportsCancellation = True
+        BackgroundWorker2.RunWorkerAsync()
+
+    End Sub
+
+    Private Sub DoDisconnect()
+
+        If client IsNot Nothing Then client.Close()
+        client = Nothing
+
+    End Sub
+
+    Private Sub btnconnect_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnconnect.Click
+        ToolStripStatusLabel2.Text = "Try to connect"
+        ToolStripStatusLabel2.ForeColor = Color.Yellow
+        ToolStripConsole.Image = My.Resources.ledCornerOrange
+        Connect_server()
+    End Sub
+
+    Private Sub btndisconnect_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btndisconnect.Click
+        DoDisconnect()
+        ConnectionStatus("Disconnected")
+        btnconnect.Enabled = True
+    End Sub
+
+    ' Runs on a socket thread: each message of the console ends with "|"
+    Private Sub DoRead(ByVal ar As IAsyncResult)
+
+        Dim totalRead As Integer
+
+        Try
+            totalRead = client.GetStream.EndRead(ar)
+        Catch ex As Exception
+            totalRead = 0
+        End Try
+
+        If totalRead = 0 Then
+            ConnectionStatus("Disconnected")
+            Exit Sub
+        End If
+
+        PacketServer &= System.Text.Encoding.UTF8.GetString(readBuffer, 0, totalRead)
+
+        Do While PacketServer.Contains("|")
+            Dim Message As String = PacketServer.Substring(0, PacketServer.IndexOf("|"))
+            PacketServer = PacketServer.Substring(Message.Length + 1)
+            ' The bus is left to a reader poll that is under way
+            Do While Terminal_USB_Busy
+                Thread.Sleep(10)
+            Loop
+            Me.Invoke(New WriteText(AddressOf ServerMessage), Message)
+        Loop
+
+        Try
+            client.GetStream.BeginRead(readBuffer, 0, BYTES_TO_READ, New AsyncCallback(AddressOf DoRead), Nothing)
+        Catch ex As Exception
+            ConnectionStatus("Disconnected")
+        End Try
+
+    End Sub
+
+    Private Sub ServerMessage(ByVal Message As String)
+
+        Try
+            If Message.StartsWith("ping") Then
+
+                Received_Ping = Message
+                Auto_Ping = True
+
+            ElseIf Message.Contains("<output>") Then
+
+                Dim Output = XElement.Parse(Message.Trim)
+                Dim Reader As Integer = CInt(Output.Element("reader").Value)
+                Dim State(4) As String
+                Dim OutByte As Integer = 0
+
+                ' bit 0-3 relay 1-4, bit 4 green LED
+                For n = 0 To 4
+                    State(n) = Output.Element(If(n = 4, "green", "relay" & (n + 1))).Value
+                    If State(n) = "on" Then OutByte = OutByte Or (1 << n)
+                Next
+
+                Terminal_USB_Busy = True
+                SendSerial(Chr(1) & "U" & Chr(170) & Format(Reader, "00") & Chr(165) & Chr(OutByte) & Chr(4))
+                If Not TerminalAnswerOK(Reader) Then WriteLongMessage("Sending to Reader", "Error while sending Output Status to Reader " & Reader)
+                Terminal_USB_Busy = False
+
+                CheckOutMonitor(Reader, State(4), State(0), State(1), State(2), State(3))
+                ReaderTimeOuts(Reader - 1) = CInt(Output.Element("timeout").Value)
+                ReaderStopwatch0.Restart()
+
+            ElseIf Message.Contains("<prices>") Then
+
+                For Each TankPrice In XElement.Parse(Message.Trim).Elements()
+                    Tanks(CInt(TankPrice.Name.LocalName.Substring(4))) = TankPrice.Value
+                Next
+
+                Terminal_USB_Busy = True
+                GetPrices()
+                Terminal_USB_Busy = False
+
+            End If
+
+        Catch ex As Exception
+            Terminal_USB_Busy = False
+            WriteLongMessage("XML Instruction", ex.Message)
+        End Try
+
+    End Sub
+
     Private Sub LinkLabel1_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles LinkLabel1.LinkClicked
         System.Diagnostics.Process.Start("http://www.vendor.example")
     End Sub
@@ -459,11 +577,11 @@ Partial Public Class FrmMain
     End Sub
 
     Private Sub ButMySQLOpen_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButMySQLOpen.Click
-        MySQL.MySQLconnect()
+        Global.RFID_terminal.MySQL.MySQLconnect()
     End Sub
 
     Private Sub ButtMySQLClose_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtMySQLClose.Click
-        MySQL.MySQLClose()
+        Global.RFID_terminal.MySQL.MySQLClose()
     End Sub
 
     Private Sub BtnXMLFolder_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BtnXMLFolder.Click
@@ -477,6 +595,7 @@ Partial Public Class FrmMain
 
         ' Neo path gia watcher
         FileSystemWatcher1.Path = Folder_transactions
+        FileSystemWatcher1.EnableRaisingEvents = True
 
         SaveSetting("RFID_Terminal", "StartUp", "Folder_XML", Folder_transactions)
 
@@ -486,7 +605,7 @@ Partial Public Class FrmMain
 
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
 
-        MySQL.ScanAllFile()
+        Global.RFID_terminal.MySQL.ScanAllFile()
 
     End Sub
 
@@ -510,10 +629,10 @@ Partial Public Class FrmMain
         SaveSetting("RFID_Terminal", "StartUp", "TextDbPassword", TextDbPassword.Text)
     End Sub
 
-    Private Sub FuelomatID_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub FuelomatID_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles FuelomatID.TextChanged
         SaveSetting("RFID_Terminal", "StartUp", "FuelomatID", FuelomatID.Text)
     End Sub
-    Private Sub FuelomatPass_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub FuelomatPass_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles FuelomatPass.TextChanged
         SaveSetting("RFID_Terminal", "StartUp", "FuelomatPass", FuelomatPass.Text)
     End Sub
     Private Sub CheckFuelomat_CheckedChanged_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckFuelomat.CheckedChanged
@@ -583,13 +702,12 @@ Partial Public Class FrmMain
     Private Sub FileSystemWatcher1_Created(ByVal sender As Object, ByVal e As System.IO.FileSystemEventArgs) Handles FileSystemWatcher1.Created
         Thread.Sleep(100)
 
-        MySQL.CheckFileRecord(Folder_transactions & "\" & e.Name)
+        Global.RFID_terminal.MySQL.CheckFileRecord(Folder_transactions & "\" & e.Name)
 
     End Sub
 
-    Private Sub TextIDTest_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
-        Dim R As Integer = CInt(TextIDTest.Text)
-        If IsNumeric(TextIDTest.Text) = False Or R > 14 Then TextIDTest.Text = "1"
+    Private Sub TextIDTest_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TextIDTest.TextChanged
+        If IsNumeric(TextIDTest.Text) = False OrElse CInt(TextIDTest.Text) > 14 Then TextIDTest.Text = "1"
     End Sub
 
     Private Sub SerialFuelomat_DataReceived(ByVal sender As System.Object, ByVal e As System.IO.Ports.SerialDataReceivedEventArgs) Handles SerialFuelomat.DataReceived

@@ -178,6 +178,17 @@ Partial Public Class FrmMain
         SaveDisplaysTable()
     End Sub
 
+    'Stores the rows of the LED signs table; Load restores them
+    Private Sub SaveDisplaysTable()
+        Dim Count As Integer = 0
+        For Each Row As DataGridViewRow In DataGridDisplays.Rows
+            If Row.IsNewRow Then Continue For
+            SaveSetting("RFID_Terminal", "Displays", "Row" & Count, CBool(Row.Cells(0).Value) & ";" & Row.Cells(1).Value & ";" & Row.Cells(2).Value)
+            Count += 1
+        Next
+        SaveSetting("RFID_Terminal", "Displays", "Count", Count)
+    End Sub
+
     Private Sub ButClearTableSigns_Click(sender As Object, e As EventArgs) Handles ButClearTableSigns.Click
         ' The table is saved after clearing so the empty table is stored.
         DataGridDisplays.Rows.Clear()

@@ -124,5 +124,101 @@ Partial Public Class FrmMain
     Friend WithEvents OnlineAttendance As System.Windows.Forms.PictureBox
     Friend WithEvents Label34 As System.Windows.Forms.Label
 
+    Private Sub FrmMain_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+
+        'Folders for settings, logs and time files
+        Dim DataFolder As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "RFID_Terminal")
+        SettingsFolder = Directory.CreateDirectory(Path.Combine(DataFolder, "Settings")).FullName & Path.DirectorySeparatorChar
+        LogFolder = Directory.CreateDirectory(Path.Combine(DataFolder, "Log")).FullName & Path.DirectorySeparatorChar
+        TimeFolder = Directory.CreateDirectory(Path.Combine(DataFolder, "Time")).FullName & Path.DirectorySeparatorChar
+
+        ReDim readBuffer(BYTES_TO_READ - 1)
+        ReDim LastRFIDTime(Got_RFID.Length - 1)
+        FmWatch = New Stopwatch
+        ReaderStopwatch0 = New Stopwatch
+        ReaderStopwatch1 = New Stopwatch
+        ReaderStopwatch2 = New Stopwatch
+        ReaderStopwatch3 = New Stopwatch
+        ReaderStopwatch4 = New Stopwatch
+        ReaderStopwatch5 = New Stopwatch
+        ReaderStopwatch6 = New Stopwatch
+        ReaderStopwatch7 = New Stopwatch
+        FueloBuffer = ""
+
+        'One checkbox per reader address
+        checkReader = New List(Of CheckBox)
+        For Reader = 1 To Got_RFID.Length
+            Dim Box As New CheckBox With {.Text = CStr(Reader), .AutoSize = True,
+                .Location = New Point(10 + ((Reader - 1) \ 7) * 60, 20 + ((Reader - 1) Mod 7) * 22),
+                .Checked = CBool(GetSetting("RFID_Terminal", "StartUp", "CheckReader" & (Reader - 1), "False"))}
+            GroupReaders.Controls.Add(Box)
+            checkReader.Add(Box)
+            AddHandler Box.CheckedChanged, AddressOf CheckReader_Checked
+            ComboLEDOut.Items.Add("Reader " & Reader)
+        Next
+        For Sign = 1 To 99
+            Address.Items.Add(CStr(Sign))
+        Next
+        For TankNr = 1 To Tanks.Length - 1
+            Tank.Items.Add(CStr(TankNr))
+        Next
+        ComboComFuelomat.Items.AddRange(SerialPort.GetPortNames())
+
+        'Settings of the last run
+        txtIP.Text = GetSetting("RFID_Terminal", "StartUp", "txtIP", "127.0.0.1")
+        TxtPort.Text = GetSetting("RFID_Terminal", "StartUp", "TxtPort", "4000")
+        TextPassword.Text = GetSetting("RFID_Terminal", "StartUp", "TextPassword", "")
+        TextBoxOpenDisplay.Text = GetSetting("RFID_Terminal", "StartUp", "TextBoxOpenDisplay", "")
+        TextBoxLockedDisplay.Text = GetSetting("RFID_Terminal", "StartUp", "TextBoxLockedDisplay", "")
+        TextBoxChoice.Text = GetSetting("RFID_Terminal", "StartUp", "TextBoxChoice", "")
+        TextMySQLServer.Text = GetSetting("RFID_Terminal", "StartUp", "TextMySQLServer", "localhost")
+        TextDatabase.Text = GetSetting("RFID_Terminal", "StartUp", "TextDatabase", "")
+        TextDbUser.Text = GetSetting("RFID_Terminal", "StartUp", "TextDbUser", "")
+        TextDbPassword.Text = GetSetting("RFID_Terminal", "StartUp", "TextDbPassword", "")
+        FuelomatID.Text = GetSetting("RFID_Terminal", "StartUp", "FuelomatID", "")
+        FuelomatPass.Text = GetSetting("RFID_Terminal", "StartUp", "FuelomatPass", "")
+        AppHost.Text = GetSetting("RFID_Terminal", "StartUp", "AppHost", "")
+        TokenTextBox.Text = GetSetting("RFID_Terminal", "StartUp", "TokenTextBox", "")
+
+        Folder_transactions = GetSetting("RFID_Terminal", "StartUp", "Folder_XML", "")
+        If Directory.Exists(Folder_transactions) Then
+            FileSystemWatcher1.Path = Folder_transactions
+            FileSystemWatcher1.EnableRaisingEvents = True
+            LabelXMLPath.Text = "Folder Path: " & FileSystemWatcher1.Path
+        End If
+
+        ComboLEDOut.SelectedIndex = CInt(GetSetting("RFID_Terminal", "StartUp", "ComboLEDOut", "0"))
+        Dim PortIndex As Integer = CInt(GetSetting("RFID_Terminal", "StartUp", "ComboComFuelomat", "-1"))
+        If PortIndex < ComboComFuelomat.Items.Count Then ComboComFuelomat.SelectedIndex = PortIndex
+
+        If GetSetting("RFID_Terminal", "StartUp", "GlobalReaderType", "V2") = "V3" Then RadioV3.Checked = True Else RadioV2.Checked = True
+
+        CheckPassword.Checked = CBool(GetSetting("RFID_Terminal", "StartUp", "CheckPassword", "False"))
+        CheckPointCheck.Checked = CBool(GetSetting("RFID_Terminal", "StartUp", "CheckPointCheck", "False"))
+        CheckMultiReader.Checked = CBool(GetSetting("RFID_Terminal", "StartUp", "CheckMultiReader", "False"))
+        CheckScanEnable.Checked = CBool(GetSetting("RFID_Terminal", "StartUp", "CheckScanEnable", "False"))
+        CheckDataMonitor.Checked = CBool(GetSetting("RFID_Terminal", "StartUp", "CheckDataMonitor", "False"))
+        CheckOfficeRFID.Checked = CBool(GetSetting("RFID_Terminal", "StartUp", "CheckOfficeRFID", "False"))
+        TerminalEnable.Checked = CBool(GetSetting("RFID_Terminal", "StartUp", "TerminalEnable", "False"))
+        CheckAttendance.Checked = CBool(GetSetting("RFID_Terminal", "StartUp", "CheckAttendance", "False"))
+        CheckTCPCliect.Checked = CBool(GetSetting("RFID_Terminal", "StartUp", "CheckTCPCliect", "False"))
+        CheckFuelomat.Checked = CBool(GetSetting("RFID_Terminal", "StartUp", "CheckFuelomat", "False"))
+        CheckMySQL.Checked = CBool(GetSetting("RFID_Terminal", "MySQL", "CheckMySQL", "False"))
+
+        'The LED signs table
+        For Row = 0 To CInt(GetSetting("RFID_Terminal", "Displays", "Count", "0")) - 1
+            Dim Cells() As String = GetSetting("RFID_Terminal", "Displays", "Row" & Row, "False;1;1").Split(";"c)
+            DataGridDisplays.Rows.Add(CBool(Cells(0)), Cells(1), Cells(2))
+        Next
+
+        Timer1.Start()
+        TimerOnline.Start()
+        TimerFTDI.Start()
+        TimerStopwatchReader.Start()
+
+        WriteLongMessage("Program", "Program started.")
+
+    End Sub
+
 
 End Class
