@@ -111,6 +111,7 @@ Partial Public Class FrmMain
 
             End If
         Next
+        DataGridDisplays.Invalidate() 'Mono does not repaint a cell when only its style's colour changes
     End Sub
 
     Private Sub ButtonTestDisplay_Click(sender As Object, e As EventArgs) Handles ButtonTestDisplay.Click

@@ -39,6 +39,15 @@ Public Class AppFixture
         Return window
     End Function
 
+    'Ends a window of StartWindow as Exit does; waits until the tests' window has its bus converter again.
+    Public Function EndRun(Window As FrmMain) As Boolean
+        Window.Invoke(Sub()
+                          Window.NotifyIcon1.Dispose() 'Mono leaves it out of the form's components
+                          Window.ExitRFIDTerminal.PerformClick()
+                      End Sub)
+        Return WaitFor(Function() FT_GetQueueStatus(lngHandle_terminal, 0) = 0, 15)
+    End Function
+
     Public Sub StartDevices(Optional Arguments As String = "--readers 1,2 --signs 21,22")
         Devices = StartStub("devices.py", "--bus-port " & BusPort & " --desk-port " & DeskPort & " " & Arguments, DeviceLines)
     End Sub
@@ -86,6 +95,19 @@ Public Class AppFixture
         Main.Invoke(Work)
     End Sub
 
+    'Clicks Button on its tab page, as PerformClick needs it shown; the page shown before comes back.
+    Public Sub Click(Button As Button)
+        Run(Sub()
+                Dim shown = Main.MainTab.SelectedTab, page = Button.Parent
+                Do Until TypeOf page Is TabPage
+                    page = page.Parent
+                Loop
+                Main.MainTab.SelectedTab = CType(page, TabPage)
+                Button.PerformClick()
+                Main.MainTab.SelectedTab = shown
+            End Sub)
+    End Sub
+
     'Waits until Condition, checked on the UI thread, holds.
     Public Function WaitFor(Condition As Func(Of Boolean), Optional Seconds As Double = 10) As Boolean
         Return Eventually(Function() Run(Condition), Seconds)
@@ -119,6 +141,8 @@ Public Class AppFixture
     Public Shared ReadOnly Red As Color = Color.FromArgb(220, 0, 0)
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        'Mono leaves a NotifyIcon out of the form's components; its finalizer would reach the closed display
+        Run(Sub() Main.NotifyIcon1.Dispose())
         If Not Devices.HasExited Then StopDevices()
     End Sub
 End Class

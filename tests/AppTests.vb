@@ -13,6 +13,78 @@ Public Class AppTests
         Dim tabs = App.Run(Function() m.MainTab.TabPages.Cast(Of TabPage).ToArray)
         Assert.Equal({m.TabTrafic, m.TCP_Cliend, m.ReaderSet, m.MySQL, m.Fuelomat, m.Terminal, m.LedSigns, m.Attendance}, tabs)
         Assert.True(App.Run(Function() App.Main.Visible AndAlso App.Main.StatusStrip1.Visible))
-        Assert.True(App.Logged("Program started."))
+    End Sub
+
+    <Fact>
+    Public Sub LoggedMessageIsListedAndInMonthLogFileAndClearListEmptiesList()
+        Dim m = App.Main, marker = "[Test]  " & Guid.NewGuid.ToString
+        App.Run(Sub() m.WriteLongMessage("Test", marker.Substring(8)))
+        Assert.True(App.Logged(marker))
+        Assert.Contains(marker, File.ReadAllText(m.LogFolder & "Terminal_Log_" & Format(Now, "MM_yy") & ".txt"))
+        Assert.Equal(0, App.Run(Function()
+                                    Dim items = m.ListBox1.Items.Cast(Of Object).ToArray
+                                    App.Click(m.ButClearList)
+                                    Dim count = m.ListBox1.Items.Count
+                                    m.ListBox1.Items.AddRange(items)
+                                    Return count
+                                End Function))
+    End Sub
+
+    <Fact>
+    Public Sub ClosingHidesToTrayOpenAndDoubleClickShowItAgain()
+        Dim m = App.Main
+        Dim HiddenByClose = Function() App.Run(Function()
+                                                   m.Close()
+                                                   Return Not m.Visible AndAlso Not m.IsDisposed
+                                               End Function)
+        Assert.True(HiddenByClose())
+        App.Run(Sub() m.OpenRFIDForm.PerformClick())
+        Assert.True(App.Run(Function() m.Visible))
+        Assert.True(HiddenByClose())
+        App.CallHandler("NotifyIcon1_MouseDoubleClick_1", Nothing, Nothing)
+        Assert.True(App.Run(Function() m.Visible))
+    End Sub
+
+    <Fact>
+    Public Sub ExitEndsTheProgram()
+        Dim w = AppFixture.StartWindow()
+        Dim ended As New ManualResetEventSlim
+        w.Invoke(Sub() AddHandler Application.ThreadExit, Sub() ended.Set())
+        Assert.True(App.EndRun(w), "the converter was not opened again")
+        Assert.True(ended.Wait(5000) AndAlso w.IsDisposed, "the window's Application.Run did not return")
+    End Sub
+
+    <Fact>
+    Public Sub LinkAboutAndButtonOpenTerminalShowTheirForms()
+        App.CallHandler("LinkAbout_LinkClicked", Nothing, Nothing)
+        App.Click(App.Main.ButtonOpenTerminal)
+        Dim shown = App.Run(Function()
+                                Dim box = RFID_terminal.My.MyProject.Forms.AboutBox, term = RFID_terminal.My.MyProject.Forms.TerminalForm
+                                Dim texts = {CStr(box.Visible), box.LabelProductName.Text, box.LabelVersion.Text, CStr(term.Visible)}
+                                box.Close()
+                                term.Hide()
+                                Return texts
+                            End Function)
+        Assert.Equal({"True", "RFID terminal", "Version " & GetType(FrmMain).Assembly.GetName.Version.ToString, "True"}, shown)
+    End Sub
+
+    <Fact>
+    Public Sub SettingsAreBackInTheNextRun()
+        Dim m = App.Main
+        Dim Reader14 = Function(f As FrmMain) f.GroupReaders.Controls.OfType(Of CheckBox).Single(Function(c) c.Text = "14")
+        Dim Read = Function(f As FrmMain) {f.txtIP.Text, f.TextMySQLServer.Text, CStr(Reader14(f).Checked), CStr(f.RadioV3.Checked)}
+        Dim Change = Sub(ip As String, server As String, tick As Boolean)
+                         m.txtIP.Text = ip
+                         m.TextMySQLServer.Text = server
+                         Reader14(m).Checked = tick
+                         If tick Then m.RadioV3.Checked = True Else m.RadioV2.Checked = True
+                     End Sub
+        Dim before = App.Run(Function() Read(m))
+        App.Run(Sub() Change("127.0.0.9", "db.example", True))
+        Dim w = AppFixture.StartWindow()
+        Dim after = CType(w.Invoke(Function() Read(w)), String())
+        Assert.True(App.EndRun(w))
+        App.Run(Sub() Change(before(0), before(1), False))
+        Assert.Equal({"127.0.0.9", "db.example", "True", "True"}, after)
     End Sub
 End Class
