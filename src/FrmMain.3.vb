@@ -47,7 +47,7 @@ Partial Public Class FrmMain
             Try
                 client = New TcpClient(txtIP.Text, CInt(TxtPort.Text))
                 client.ReceiveBufferSize = 1000
-                client.GetStream.BeginRead(readBuffer, 0, BYTES_TO_READ, New AsyncCallback(AddressOf DoRead), Nothing)
+                client.GetStream.BeginRead(readBuffer, 0, BYTES_TO_READ, New AsyncCallback(AddressOf DoRead), client)
 
                 If CheckPointCheck.Checked = True Then
                     client.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.KeepAlive, True)
@@ -276,6 +276,9 @@ Partial Public Class FrmMain
 
         Dim totalRead As Integer
 
+        ' The read of a former connection, ended by its close
+        If ar.AsyncState IsNot client Then Exit Sub
+
         Try
             totalRead = client.GetStream.EndRead(ar)
         Catch ex As Exception
@@ -300,7 +303,7 @@ Partial Public Class FrmMain
         Loop
 
         Try
-            client.GetStream.BeginRead(readBuffer, 0, BYTES_TO_READ, New AsyncCallback(AddressOf DoRead), Nothing)
+            client.GetStream.BeginRead(readBuffer, 0, BYTES_TO_READ, New AsyncCallback(AddressOf DoRead), client)
         Catch ex As Exception
             ConnectionStatus("Disconnected")
         End Try

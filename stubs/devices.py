@@ -185,7 +185,7 @@ def main():
                 if name == "bus":
                     buf.clear()
                 say(name, "connected")
-            else:
+            elif r in conns.values():  # not one that a newer connection replaced
                 name = "bus" if r is conns["bus"] else "desk"
                 try:
                     data = r.recv(4096)

@@ -93,6 +93,10 @@ int FT_Open(int deviceNumber, FT_HANDLE *pHandle)
     int port, fd, one = 1, i;
     if (deviceNumber < 0 || deviceNumber >= MAXDEV || !device(deviceNumber, NULL, NULL, &port))
         return FT_DEVICE_NOT_FOUND;
+    pthread_mutex_lock(&lock); /* as with the real driver, an open device can't be opened again */
+    for (i = 0; i < MAXDEV && !(slots[i].used && slots[i].index == deviceNumber); i++) ;
+    pthread_mutex_unlock(&lock);
+    if (i < MAXDEV) return FT_DEVICE_NOT_OPENED;
     struct sockaddr_in a = { .sin_family = AF_INET, .sin_port = htons(port) };
     a.sin_addr.s_addr = htonl(INADDR_LOOPBACK);
     fd = socket(AF_INET, SOCK_STREAM, 0);
