@@ -1,0 +1,194 @@
+Imports MySql.Data.MySqlClient
+
+'Issue 7: the console's transaction XML files archived into MySQL (MariaDB, database rfid_test).
+<Collection("App")>
+Public Class MySqlTests
+    Implements IDisposable
+    Private ReadOnly App As AppFixture, M As FrmMain
+    Private Old, OldLabel As String, OldTab As TabPage
+    Private ReadOnly Dir As String = Directory.CreateDirectory(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), "xml", Guid.NewGuid.ToString("N"))).FullName
+
+    Public Sub New(App As AppFixture)
+        Me.App = App
+        M = App.Main
+        App.Run(Sub()
+                    Old = Folder_transactions
+                    OldLabel = M.LabelXMLPath.Text
+                    OldTab = M.MainTab.SelectedTab
+                    M.MainTab.SelectedTab = M.MySQL
+                End Sub)
+    End Sub
+
+    Private Shared Function Sql(Text As String) As Object
+        Using c As New MySqlConnection("server=localhost;user id=rfid;password=rfid;database=rfid_test;pooling=false")
+            c.Open()
+            Return New MySqlCommand(Text, c).ExecuteScalar
+        End Using
+    End Function
+
+    'A transaction file of the console: 16 columns, or 18 with TagNumber and Code.
+    Private Function Put(Name As String, Seq As Integer, Optional Tag As Boolean = False, Optional Change As Func(Of String, String) = Nothing) As String
+        Dim x = "<Transactions><Transaction><TransSeqNum>" & Seq & "</TransSeqNum><GradeID>2</GradeID><Product>Αμόλυβδη 95</Product><VolumeLt>20.50</VolumeLt>" &
+            "<MoneyEu>35.87</MoneyEu><MoneyEuClean>28.93</MoneyEuClean><MoneyEuVat>6.94</MoneyEuVat><VatPerc>24.00</VatPerc><FpID>3</FpID><NozzleID>1</NozzleID>" &
+            "<FinTime>2024-05-06T10:20:30</FinTime><Price>1.749</Price><PriceClean>1.411</PriceClean><Tank>4</Tank><VatNumber>123456789</VatNumber>" &
+            "<LicensePlate>ΙΚΑ1234</LicensePlate>" & If(Tag, "<TagNumber>77</TagNumber><Code>K5</Code>", "") & "</Transaction></Transactions>"
+        Dim f = Path.Combine(Dir, Name)
+        File.WriteAllText(f, If(Change Is Nothing, x, Change(x)))
+        Return f
+    End Function
+
+    Private Function Count(Text As String) As Integer
+        Return App.Run(Function() M.ListBox1.Items.Cast(Of String).Count(Function(l) l.Contains(Text)))
+    End Function
+
+    Private Function Led() As Color
+        Return App.Run(Function() AppFixture.LedColor(M.LedMySQLServer.Image))
+    End Function
+
+    Private Sub Click(Button As Button)
+        App.Run(Sub() Button.PerformClick())
+    End Sub
+
+    'Ticks CheckMySQL, with a new empty table.
+    Private Sub Connect()
+        Sql("drop table if exists transactions")
+        App.Run(Sub()
+                    M.TextMySQLServer.Text = "localhost"
+                    M.TextDatabase.Text = "rfid_test"
+                    M.TextDbUser.Text = "rfid"
+                    M.TextDbPassword.Text = "rfid"
+                    M.CheckMySQL.Checked = True
+                End Sub)
+    End Sub
+
+    Private Sub Scan()
+        App.Run(Sub()
+                    Folder_transactions = Dir
+                    M.Button1.PerformClick()
+                End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub TickConnectsAndCreatesTableWrongPasswordRedLoggedOnceCloseDisconnects()
+        Dim connected = Count("Database Connected")
+        Connect()
+        Assert.Equal(AppFixture.Green, Led)
+        Assert.Equal(connected + 1, Count("Database Connected"))
+        Assert.Equal(1L, Sql("select count(*) from information_schema.tables where table_schema='rfid_test' and table_name='transactions'"))
+        App.Run(Sub() M.TextDbPassword.Text = "wrong")
+        Click(M.ButMySQLOpen)
+        Click(M.ButMySQLOpen)
+        Assert.Equal(AppFixture.Red, Led)
+        Assert.Equal(1, Count("Access denied"))
+        App.Run(Sub() M.TextDbPassword.Text = "rfid")
+        Click(M.ButMySQLOpen)
+        Assert.Equal(AppFixture.Green, Led)
+        Click(M.ButtMySQLClose)
+        Assert.Equal(AppFixture.Red, Led)
+        Assert.Equal(ConnectionState.Closed, RFID_terminal.MySQL.conn.State)
+    End Sub
+
+    'BtnXMLFolder's dialog, answered from another thread: its tree (Desktop, home folder) selects Dir as a click on it does, then OK.
+    Private Sub ChooseFolder()
+        Dim answer = Task.Run(Sub()
+                                  AppFixture.Eventually(Function() App.Run(Function() Application.OpenForms.Cast(Of Form).Any(Function(f) f.Modal)), 10)
+                                  App.Run(AddressOf PickDir)
+                              End Sub)
+        Click(M.BtnXMLFolder)
+        answer.Wait()
+    End Sub
+
+    Private Sub PickDir()
+        Dim dialog = Application.OpenForms.Cast(Of Form).First(Function(f) f.Modal)
+        Try
+            Dim tree As Object = dialog.Controls.OfType(Of TreeView).First
+            tree.SelectedPath = Dir
+        Finally
+            dialog.AcceptButton.PerformClick()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub XmlFolderIsChosenAndStored()
+        ChooseFolder()
+        Assert.Equal(Dir, App.Run(Function() Folder_transactions))
+        Assert.Equal(Dir, GetSetting("RFID_Terminal", "StartUp", "Folder_XML", ""))
+        Assert.Equal("Folder Path: " & Dir, App.Run(Function() M.LabelXMLPath.Text))
+    End Sub
+
+    <Fact>
+    Public Sub ScanRecordsAndDeletesMarksRepeatAndBrokenFilesShowsProgress()
+        For s = 1 To 10
+            Put("T" & s & ".xml", s, s Mod 2 = 0)
+        Next
+        Put("T5a.xml", 5)
+        Put("broken.xml", 11, Change:=Function(x) x.Remove(60))
+        Put("T12.xml", 12, Change:=Function(x) x.Replace("<Product>Αμόλυβδη 95</Product>", ""))
+        Connect()
+        Dim shown = 0
+        App.Run(Sub()
+                    Dim p = RFID_terminal.My.MyProject.Forms.FrmProgress
+                    AddHandler p.VisibleChanged, Sub() If p.Visible Then shown = p.ProgressBar.Maximum
+                End Sub)
+        Scan()
+        Assert.Equal(13, shown)
+        Assert.Equal(10L, Sql("select count(*) from transactions"))
+        Assert.Equal(5L, Sql("select count(*) from transactions where Tagnumber is null"))
+        Assert.Equal("2|2|Αμόλυβδη 95|20.50|35.87|28.93|6.94|24.00|3|1|2024-05-06 10:20:30|1.749|1.411|4|123456789|ΙΚΑ1234|77|K5",
+                     Sql("select concat_ws('|',TransSeqNum,GradeID,Product,VolumeLt,MoneyEu,MoneyEuClean,MoneyEuVat,VatPerc,FpID,NozzleID,FinTime," &
+                         "Price,PriceClean,Tank,VatNumber,LicensePlate,Tagnumber,Code) from transactions where TransSeqNum=2"))
+        Dim left = Directory.GetFiles(Dir).Select(Function(n) Path.GetFileName(n)).OrderBy(Function(n) n, StringComparer.Ordinal).ToArray
+        Assert.StartsWith("Duplicate_T5", left(0))
+        Assert.Equal({"Error_T12.xml", "Error_broken.xml"}, left.Skip(1))
+    End Sub
+
+    <Fact>
+    Public Sub FileTheServerRefusesStaysAndMarkedFilesAreNotRetried()
+        Dim refused = Put("T51.xml", 51, Change:=Function(x) x.Replace("2024-05-06T10:20:30", "yesterday"))
+        Dim marked = Put("Error_T52.xml", 52)
+        Connect()
+        Scan()
+        Assert.True(File.Exists(refused) AndAlso File.Exists(marked))
+        Assert.Equal(0L, Sql("select count(*) from transactions"))
+        Assert.True(App.Logged("Recording File: Incorrect datetime value"))
+    End Sub
+
+    <Fact>
+    Public Sub FileDroppedWhileConnectedIsRecordedAtOnce()
+        Connect()
+        App.Run(Sub() M.TimerMySql.Stop())
+        ChooseFolder()
+        Dim f = Put("T21.xml", 21)
+        Assert.True(AppFixture.Eventually(Function() Not File.Exists(f), 5), "the dropped file was not recorded")
+        Assert.Equal(1L, Sql("select count(*) from transactions where TransSeqNum=21"))
+    End Sub
+
+    <Fact>
+    Public Sub TimerOpensLostConnectionAgainAndScans()
+        Connect()
+        Dim connected = Count("Database Connected")
+        App.Run(Sub() Folder_transactions = Dir)
+        Sql("kill " & RFID_terminal.MySQL.conn.ServerThread)
+        Dim f = Put("T31.xml", 31)
+        App.Run(Sub() M.TimerMySql.Interval = 300)
+        Try
+            Assert.True(App.Logged("Connection with server is lost"))
+            Assert.True(App.WaitFor(Function() Count("Database Connected") > connected))
+            Assert.True(AppFixture.Eventually(Function() Not File.Exists(f), 5), "the folder was not scanned")
+            Assert.Equal(1L, Sql("select count(*) from transactions where TransSeqNum=31"))
+        Finally
+            App.Run(Sub() M.TimerMySql.Interval = 10000)
+        End Try
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        App.Run(Sub()
+                    M.CheckMySQL.Checked = False
+                    M.MainTab.SelectedTab = OldTab
+                    Folder_transactions = Old
+                    M.LabelXMLPath.Text = OldLabel
+                    If Not Directory.Exists(Old) Then M.FileSystemWatcher1.EnableRaisingEvents = False
+                End Sub)
+        SaveSetting("RFID_Terminal", "StartUp", "Folder_XML", Old)
+    End Sub
+End Class
