@@ -47,7 +47,7 @@ Partial Public Class FrmMain
             Try
                 client = New TcpClient(txtIP.Text, CInt(TxtPort.Text))
                 client.ReceiveBufferSize = 1000
-                client.GetStream.BeginRead(readBuffer, 0, BYTES_TO_READ, New AsyncCallback(AddressOf DoRead), Nothing)
+                client.GetStream.BeginRead(readBuffer, 0, BYTES_TO_READ, New AsyncCallback(AddressOf DoRead), client)
 
                 If CheckPointCheck.Checked = True Then
                     client.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.KeepAlive, True)
@@ -245,6 +245,7 @@ Partial Public Class FrmMain
     Private Sub Connect_server()
 
         If BackgroundWorker2.IsBusy Then Exit Sub
+        DoDisconnect() ' a link given up is closed before the new one
         BackgroundWorker2_type = "connect_server"
         BackgroundWorker2.WorkerSupportsCancellation = True
         BackgroundWorker2.RunWorkerAsync()
@@ -274,16 +275,18 @@ Partial Public Class FrmMain
     ' Runs on a socket thread: each message of the console ends with "|"
     Private Sub DoRead(ByVal ar As IAsyncResult)
 
+        Dim Link As TcpClient = ar.AsyncState
         Dim totalRead As Integer
 
         Try
-            totalRead = client.GetStream.EndRead(ar)
+            totalRead = Link.GetStream.EndRead(ar)
         Catch ex As Exception
             totalRead = 0
         End Try
 
         If totalRead = 0 Then
-            ConnectionStatus("Disconnected")
+            ' A link closed after a newer one was made says nothing of the newer one
+            If Link Is client Then ConnectionStatus("Disconnected")
             Exit Sub
         End If
 
@@ -300,9 +303,9 @@ Partial Public Class FrmMain
         Loop
 
         Try
-            client.GetStream.BeginRead(readBuffer, 0, BYTES_TO_READ, New AsyncCallback(AddressOf DoRead), Nothing)
+            Link.GetStream.BeginRead(readBuffer, 0, BYTES_TO_READ, New AsyncCallback(AddressOf DoRead), Link)
         Catch ex As Exception
-            ConnectionStatus("Disconnected")
+            If Link Is client Then ConnectionStatus("Disconnected")
         End Try
 
     End Sub

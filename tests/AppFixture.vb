@@ -134,6 +134,7 @@ Public Class ConsoleListener
 
     Private ReadOnly Listener As New TcpListener(IPAddress.Loopback, AppFixture.ConsolePort)
     Public Client As TcpClient
+    Private ReadOnly Clients As New List(Of TcpClient)
     Private ReadOnly Received As New System.Text.StringBuilder
 
     Public Sub New()
@@ -141,14 +142,21 @@ Public Class ConsoleListener
         Listener.BeginAcceptTcpClient(AddressOf Accept, Nothing)
     End Sub
 
+    'Accepts each connection of the terminal (Connections counts them); Client is the latest.
     Private Sub Accept(ar As IAsyncResult)
+        Dim link As TcpClient
         Try
-            Client = Listener.EndAcceptTcpClient(ar)
+            link = Listener.EndAcceptTcpClient(ar)
+            Listener.BeginAcceptTcpClient(AddressOf Accept, Nothing)
         Catch ex As ObjectDisposedException
             Exit Sub
         End Try
+        SyncLock Clients
+            Clients.Add(link)
+            Client = link
+        End SyncLock
         Dim buffer(1023) As Byte
-        Dim stream = Client.GetStream
+        Dim stream = link.GetStream
         Try
             Do
                 Dim n = stream.Read(buffer, 0, buffer.Length)
@@ -157,9 +165,20 @@ Public Class ConsoleListener
                     Received.Append(System.Text.Encoding.UTF8.GetString(buffer, 0, n))
                 End SyncLock
             Loop
-        Catch ex As IOException
+        Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is ObjectDisposedException
         End Try
+        Interlocked.Increment(Closed)
     End Sub
+
+    Public Closed As Integer 'connections that have ended
+
+    Public ReadOnly Property Connections As Integer
+        Get
+            SyncLock Clients
+                Return Clients.Count
+            End SyncLock
+        End Get
+    End Property
 
     Public ReadOnly Property Text As String
         Get
@@ -179,7 +198,9 @@ Public Class ConsoleListener
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Client?.Close()
         Listener.Stop()
+        SyncLock Clients
+            Clients.ForEach(Sub(c) c.Close())
+        End SyncLock
     End Sub
 End Class
