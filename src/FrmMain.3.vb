@@ -245,6 +245,7 @@ Partial Public Class FrmMain
     Private Sub Connect_server()
 
         If BackgroundWorker2.IsBusy Then Exit Sub
+        DoDisconnect() ' a link given up is closed before the new one
         BackgroundWorker2_type = "connect_server"
         BackgroundWorker2.WorkerSupportsCancellation = True
         BackgroundWorker2.RunWorkerAsync()
@@ -274,19 +275,18 @@ Partial Public Class FrmMain
     ' Runs on a socket thread: each message of the console ends with "|"
     Private Sub DoRead(ByVal ar As IAsyncResult)
 
+        Dim Link As TcpClient = ar.AsyncState
         Dim totalRead As Integer
 
-        ' The read of a former connection, ended by its close
-        If ar.AsyncState IsNot client Then Exit Sub
-
         Try
-            totalRead = client.GetStream.EndRead(ar)
+            totalRead = Link.GetStream.EndRead(ar)
         Catch ex As Exception
             totalRead = 0
         End Try
 
         If totalRead = 0 Then
-            ConnectionStatus("Disconnected")
+            ' A link closed after a newer one was made says nothing of the newer one
+            If Link Is client Then ConnectionStatus("Disconnected")
             Exit Sub
         End If
 
@@ -303,9 +303,9 @@ Partial Public Class FrmMain
         Loop
 
         Try
-            client.GetStream.BeginRead(readBuffer, 0, BYTES_TO_READ, New AsyncCallback(AddressOf DoRead), client)
+            Link.GetStream.BeginRead(readBuffer, 0, BYTES_TO_READ, New AsyncCallback(AddressOf DoRead), Link)
         Catch ex As Exception
-            ConnectionStatus("Disconnected")
+            If Link Is client Then ConnectionStatus("Disconnected")
         End Try
 
     End Sub
