@@ -216,6 +216,7 @@ Partial Public Class FrmMain
 
             ElseIf Message = "Disconnected" Then
                 btndisconnect.Visible = False
+                btnconnect.Enabled = True
                 Remote_server_connectet = False
                 ToolStripConsole.Image = My.Resources.ledCornerRed
 
@@ -269,7 +270,6 @@ Partial Public Class FrmMain
     Private Sub btndisconnect_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btndisconnect.Click
         DoDisconnect()
         ConnectionStatus("Disconnected")
-        btnconnect.Enabled = True
     End Sub
 
     ' Runs on a socket thread: each message of the console ends with "|"

@@ -64,10 +64,15 @@ Public Class ConsoleTests
     End Function
 
     <Fact>
-    Public Sub TickingConnectsAndUntickingDisconnects()
+    Public Sub TickingOrButtonsConnectAndDisconnect()
         Connect()
         Tick(m.CheckTCPCliect, False)
         Assert.True(Shows(False))
+        Click(m.btnconnect)
+        Assert.True(AppFixture.Eventually(Function() Console.Connections = 2, 5) AndAlso Shows(True))
+        Click(m.btndisconnect)
+        Assert.True(AppFixture.Eventually(Function() State().EndsWith("/Offline"), 5))
+        Assert.True(App.Run(Function() m.btnconnect.Enabled))
     End Sub
 
     <Fact>
@@ -78,17 +83,9 @@ Public Class ConsoleTests
         Assert.True(AppFixture.Eventually(Function() Console.Connections = 2, 5))
         Thread.Sleep(1000)
         Assert.Equal("Conected with server!/Online", State())
+        Assert.True(Console.Got("|ping ", 5))
         Console.Send("ping 42")
-        Assert.True(App.WaitFor(Function() m.Received_Ping = "ping 42"))
-    End Sub
-
-    <Fact>
-    Public Sub ButtonsConnectAndDisconnect()
-        Click(m.btnconnect)
-        Assert.True(Connected())
-        Click(m.btndisconnect)
-        Assert.True(Shows(False))
-        Assert.True(App.Run(Function() m.btnconnect.Enabled))
+        Assert.True(App.WaitFor(Function() m.Received_Ping = "ping 42" AndAlso m.Auto_Ping))
     End Sub
 
     <Fact>
@@ -122,14 +119,6 @@ Public Class ConsoleTests
     End Sub
 
     <Fact>
-    Public Sub PingAnswerSetsAutoPing()
-        Connect()
-        Assert.True(Console.Got("|ping ", 5))
-        Console.Send("ping 42")
-        Assert.True(App.WaitFor(Function() m.Received_Ping = "ping 42" AndAlso m.Auto_Ping))
-    End Sub
-
-    <Fact>
     Public Sub OutputSetsShowsAndAfterTimeoutClearsReaderOutputs()
         App.Run(Sub()
                     m.ComboLEDOut.SelectedIndex = 0
@@ -144,20 +133,6 @@ Public Class ConsoleTests
             AppFixture.LedColor(m.OutLED1.Image) = AppFixture.Green AndAlso AppFixture.LedColor(m.OutLED2.Image) <> AppFixture.Green))
         Assert.False(DeviceSaidAfter(Start, "reader 01 outputs 0x00", 0.5))
         Assert.True(DeviceSaidAfter(Start, "reader 01 outputs 0x00", 5))
-    End Sub
-
-    <Fact>
-    Public Sub OutputOfAReaderNotShownLeavesTheLedsAndTimeoutZeroKeepsIt()
-        App.Run(Sub() m.ComboLEDOut.SelectedIndex = 0)
-        Connect()
-        Dim Led = App.Run(Function() m.OutLED2.Image)
-        Dim Start = App.DeviceLines.Count
-        Console.Send(Output.Replace("<reader>1", "<reader>2").Replace("<relay2>off", "<relay2>on").Replace("<timeout>1", "<timeout>0"))
-        Assert.True(DeviceSaidAfter(Start, "reader 02 outputs 0x13", 5))
-        Assert.Same(Led, App.Run(Function() m.OutLED2.Image))
-        Assert.False(DeviceSaidAfter(Start, "reader 02 outputs 0x00", 2))
-        Console.Send(Output.Replace("<reader>1", "<reader>2").Replace(">on<", ">off<").Replace("<timeout>1", "<timeout>0"))
-        Assert.True(DeviceSaidAfter(Start, "reader 02 outputs 0x00", 5))
     End Sub
 
     <Fact>

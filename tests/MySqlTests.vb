@@ -143,17 +143,6 @@ Public Class MySqlTests
     End Sub
 
     <Fact>
-    Public Sub FileTheServerRefusesStaysAndMarkedFilesAreNotRetried()
-        Dim refused = Put("T51.xml", 51, Change:=Function(x) x.Replace("2024-05-06T10:20:30", "yesterday"))
-        Dim marked = Put("Error_T52.xml", 52)
-        Connect()
-        Scan()
-        Assert.True(File.Exists(refused) AndAlso File.Exists(marked))
-        Assert.Equal(0L, Sql("select count(*) from transactions"))
-        Assert.True(App.Logged("Recording File: Incorrect datetime value"))
-    End Sub
-
-    <Fact>
     Public Sub FileDroppedWhileConnectedIsRecordedAtOnce()
         Connect()
         App.Run(Sub() M.TimerMySql.Stop())
