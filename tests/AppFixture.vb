@@ -1,29 +1,29 @@
 Imports System.Net
 Imports System.Net.Sockets
-Imports System.Reflection
 
-'Starts the program's main window on a UI thread of its own, as the program starts it (FrmMain's default
-'instance), with stubs/devices.py playing the reader bus and the desk reader. All tests share it.
+'The program's window on its own UI thread; stubs/devices.py plays the reader bus and the desk reader.
 Public Class AppFixture
     Implements IDisposable
 
     Public Shared ReadOnly Repo As String = Environment.GetEnvironmentVariable("RFID_REPO")
     Public Shared ReadOnly PortBase As Integer = CInt(If(Environment.GetEnvironmentVariable("RFID_PORT_BASE"), "7100"))
     Public Shared ReadOnly BusPort As Integer = PortBase + 1
-    Public Shared ReadOnly DeskPort As Integer = PortBase + 2
     Public Shared ReadOnly ConsolePort As Integer = PortBase + 10
 
+    Public Shared Current As AppFixture
     Public Main As FrmMain
     Public Devices As Process
     Public ReadOnly DeviceLines As New List(Of String)
 
     Public Sub New()
+        Current = Me
         StartDevices()
         Main = StartWindow()
-        Assert.True(WaitFor(Function() lngHandle_terminal <> Nothing, 15), "the terminal bus converter was not opened")
+        Assert.True(WaitFor(Function() lngHandle_terminal <> Nothing, 15))
+        Run(Sub() Main.TxtPort.Text = CStr(ConsolePort))
     End Sub
 
-    'A window of a new run of the program on a new UI thread; its Load runs before this returns.
+    'The window of a new run, on a new UI thread, after its Load.
     Public Shared Function StartWindow() As FrmMain
         Dim window As FrmMain = Nothing
         Dim ready As New ManualResetEventSlim
@@ -35,21 +35,21 @@ Public Class AppFixture
         ui.SetApartmentState(ApartmentState.STA)
         ui.IsBackground = True
         ui.Start()
-        Assert.True(ready.Wait(30000), "the main window did not start")
+        Assert.True(ready.Wait(30000))
         Return window
     End Function
 
-    'Ends a window of StartWindow as Exit does; waits until the tests' window has its bus converter again.
+    'Exits a window of StartWindow; waits until the bus converter is open again.
     Public Function EndRun(Window As FrmMain) As Boolean
         Window.Invoke(Sub()
-                          Window.NotifyIcon1.Dispose() 'Mono leaves it out of the form's components
+                          Window.NotifyIcon1.Dispose() 'Mono leaves it out of components
                           Window.ExitRFIDTerminal.PerformClick()
                       End Sub)
         Return WaitFor(Function() FT_GetQueueStatus(lngHandle_terminal, 0) = 0, 15)
     End Function
 
-    Public Sub StartDevices(Optional Arguments As String = "--readers 1,2 --signs 21,22")
-        Devices = StartStub("devices.py", "--bus-port " & BusPort & " --desk-port " & DeskPort & " " & Arguments, DeviceLines)
+    Public Sub StartDevices()
+        Devices = StartStub("devices.py", "--bus-port " & BusPort & " --desk-port " & PortBase + 2 & " --readers 1,2 --signs 21,22", DeviceLines)
     End Sub
 
     Public Sub StopDevices()
@@ -57,16 +57,16 @@ Public Class AppFixture
         Devices.WaitForExit()
     End Sub
 
-    'Types a line on the devices' standard input, e.g. "card 1 0012345678".
     Public Sub DeviceSay(Line As String)
         Devices.StandardInput.WriteLine(Line)
         Devices.StandardInput.Flush()
     End Sub
 
-    Public Function DeviceSaid(Text As String, Optional Seconds As Integer = 5) As Boolean
+    'Since: the first line looked at.
+    Public Function DeviceSaid(Text As String, Optional Seconds As Double = 5, Optional Since As Integer = 0) As Boolean
         Return Eventually(Function()
                               SyncLock DeviceLines
-                                  Return DeviceLines.Any(Function(l) l.Contains(Text))
+                                  Return DeviceLines.Skip(Since).Any(Function(l) l.Contains(Text))
                               End SyncLock
                           End Function, Seconds)
     End Function
@@ -76,9 +76,8 @@ Public Class AppFixture
             .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
         Dim stub = Process.Start(info)
         AddHandler stub.OutputDataReceived, Sub(s, e)
-                                                If e.Data Is Nothing Then Exit Sub
                                                 SyncLock Lines
-                                                    Lines.Add(e.Data)
+                                                    If e.Data IsNot Nothing Then Lines.Add(e.Data)
                                                 End SyncLock
                                             End Sub
         stub.BeginOutputReadLine()
@@ -86,7 +85,7 @@ Public Class AppFixture
         Return stub
     End Function
 
-    'Runs on the window's UI thread.
+    'Runs Work on the UI thread.
     Public Function Run(Of T)(Work As Func(Of T)) As T
         Return CType(Main.Invoke(Work), T)
     End Function
@@ -95,20 +94,33 @@ Public Class AppFixture
         Main.Invoke(Work)
     End Sub
 
-    'Clicks Button on its tab page, as PerformClick needs it shown; the page shown before comes back.
+    'Clicks Button, showing its tab page while PerformClick runs.
     Public Sub Click(Button As Button)
         Run(Sub()
-                Dim shown = Main.MainTab.SelectedTab, page = Button.Parent
-                Do Until TypeOf page Is TabPage
-                    page = page.Parent
-                Loop
-                Main.MainTab.SelectedTab = CType(page, TabPage)
+                Dim shown = Main.MainTab.SelectedTab
+                Main.MainTab.SelectedTab = Main.MainTab.TabPages.Cast(Of TabPage).First(Function(p) p.Contains(Button))
                 Button.PerformClick()
                 Main.MainTab.SelectedTab = shown
             End Sub)
     End Sub
 
-    'Waits until Condition, checked on the UI thread, holds.
+    'Clicks Button; Answer gets the modal box that the click shows, from the box's message loop.
+    Public Sub ClickAndAnswer(Button As Button, Answer As Action(Of Form))
+        Run(Sub()
+                Main.BeginInvoke(Sub() Application.OpenForms.Cast(Of Form).Where(Function(f) f.Modal).ToList.ForEach(Answer))
+                Click(Button)
+            End Sub)
+    End Sub
+
+    Public Sub Tick(Value As Boolean, ParamArray Boxes() As CheckBox)
+        Run(Sub()
+                For Each box In Boxes
+                    box.Checked = Value
+                Next
+            End Sub)
+    End Sub
+
+    'Condition is checked on the UI thread.
     Public Function WaitFor(Condition As Func(Of Boolean), Optional Seconds As Double = 10) As Boolean
         Return Eventually(Function() Run(Condition), Seconds)
     End Function
@@ -122,17 +134,16 @@ Public Class AppFixture
         Return False
     End Function
 
-    Public Function Logged(Text As String, Optional Seconds As Double = 5) As Boolean
-        Return WaitFor(Function() Main.ListBox1.Items.Cast(Of String).Any(Function(l) l.Contains(Text)), Seconds)
+    Public Function Logged(Text As String, Optional Seconds As Double = 5, Optional Since As Integer = 0) As Boolean
+        Return WaitFor(Function() Main.ListBox1.Items.Cast(Of String).Skip(Since).Any(Function(l) l.Contains(Text)), Seconds)
     End Function
 
-    'Calls a Private handler of the window, e.g. a LinkClicked handler, on the UI thread.
     Public Sub CallHandler(Name As String, ParamArray Arguments() As Object)
-        Dim method = GetType(FrmMain).GetMethod(Name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public)
+        Dim method = GetType(FrmMain).GetMethod(Name, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
         Run(Sub() method.Invoke(Main, Arguments))
     End Sub
 
-    'The colour in the middle of an LED image (the resources are plain colours).
+    'The colour in the middle of an LED image.
     Public Shared Function LedColor(Image As Image) As Color
         Return CType(Image, Bitmap).GetPixel(Image.Width \ 2, Image.Height \ 2)
     End Function
@@ -141,8 +152,7 @@ Public Class AppFixture
     Public Shared ReadOnly Red As Color = Color.FromArgb(220, 0, 0)
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        'Mono leaves a NotifyIcon out of the form's components; its finalizer would reach the closed display
-        Run(Sub() Main.NotifyIcon1.Dispose())
+        Run(Sub() Main.NotifyIcon1.Dispose()) 'else its finalizer reaches the closed display
         If Not Devices.HasExited Then StopDevices()
     End Sub
 End Class
@@ -152,21 +162,26 @@ Public Class AppCollection
     Implements ICollectionFixture(Of AppFixture)
 End Class
 
-'Plays the console server on 127.0.0.1: keeps what the terminal sends and sends the terminal messages.
+'Base of the test classes: App is the fixture, m its window.
+Public MustInherit Class AppTestBase
+    Protected ReadOnly App As AppFixture = AppFixture.Current
+    Protected ReadOnly m As FrmMain = App.Main
+End Class
+
+'Plays the console server: Text holds what the terminal sent.
 Public Class ConsoleListener
     Implements IDisposable
 
     Private ReadOnly Listener As New TcpListener(IPAddress.Loopback, AppFixture.ConsolePort)
-    Public Client As TcpClient
-    Private ReadOnly Clients As New List(Of TcpClient)
-    Private ReadOnly Received As New System.Text.StringBuilder
+    Public Client As TcpClient 'the latest connection
+    Public Text As String = ""
+    Public Connections, Closed As Integer 'links accepted, links ended
 
     Public Sub New()
         Listener.Start()
         Listener.BeginAcceptTcpClient(AddressOf Accept, Nothing)
     End Sub
 
-    'Accepts each connection of the terminal (Connections counts them); Client is the latest.
     Private Sub Accept(ar As IAsyncResult)
         Dim link As TcpClient
         Try
@@ -175,56 +190,34 @@ Public Class ConsoleListener
         Catch ex As ObjectDisposedException
             Exit Sub
         End Try
-        SyncLock Clients
-            Clients.Add(link)
-            Client = link
-        End SyncLock
+        Client = link
+        Interlocked.Increment(Connections)
         Dim buffer(1023) As Byte
-        Dim stream = link.GetStream
         Try
             Do
-                Dim n = stream.Read(buffer, 0, buffer.Length)
+                Dim n = link.GetStream.Read(buffer, 0, buffer.Length)
                 If n = 0 Then Exit Do
-                SyncLock Received
-                    Received.Append(System.Text.Encoding.UTF8.GetString(buffer, 0, n))
+                SyncLock Listener
+                    Text &= System.Text.Encoding.UTF8.GetString(buffer, 0, n)
                 End SyncLock
             Loop
-        Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is ObjectDisposedException
+        Catch ex As Exception 'the link was closed
         End Try
+        link.Close()
         Interlocked.Increment(Closed)
     End Sub
 
-    Public Closed As Integer 'connections that have ended
-
-    Public ReadOnly Property Connections As Integer
-        Get
-            SyncLock Clients
-                Return Clients.Count
-            End SyncLock
-        End Get
-    End Property
-
-    Public ReadOnly Property Text As String
-        Get
-            SyncLock Received
-                Return Received.ToString
-            End SyncLock
-        End Get
-    End Property
-
-    Public Function Got(Message As String, Optional Seconds As Double = 5) As Boolean
-        Return AppFixture.Eventually(Function() Text.Contains(Message), Seconds)
+    Public Function Got(Message As String) As Boolean
+        Return AppFixture.Eventually(Function() Text.Contains(Message), 5)
     End Function
 
-    Public Sub Send(Message As String)
-        Dim bytes = System.Text.Encoding.UTF8.GetBytes(Message & "|")
+    Public Sub Send(Message As String, Optional Ending As String = "|")
+        Dim bytes = System.Text.Encoding.UTF8.GetBytes(Message & Ending)
         Client.GetStream.Write(bytes, 0, bytes.Length)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Listener.Stop()
-        SyncLock Clients
-            Clients.ForEach(Sub(c) c.Close())
-        End SyncLock
+        Client?.Close()
     End Sub
 End Class

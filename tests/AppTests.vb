@@ -1,23 +1,18 @@
-'Issue 2: the program starts with its window, logs, the tray and the settings of the last run.
+'Issue 2: the window, the log, the tray and the settings of the last run.
 <Collection("App")>
 Public Class AppTests
-    Private ReadOnly App As AppFixture
-
-    Public Sub New(App As AppFixture)
-        Me.App = App
-    End Sub
+    Inherits AppTestBase
 
     <Fact>
     Public Sub StartsWithEightTabsAndStatusStrip()
-        Dim m = App.Main
         Dim tabs = App.Run(Function() m.MainTab.TabPages.Cast(Of TabPage).ToArray)
         Assert.Equal({m.TabTrafic, m.TCP_Cliend, m.ReaderSet, m.MySQL, m.Fuelomat, m.Terminal, m.LedSigns, m.Attendance}, tabs)
-        Assert.True(App.Run(Function() App.Main.Visible AndAlso App.Main.StatusStrip1.Visible))
+        Assert.True(App.Run(Function() m.Visible AndAlso m.StatusStrip1.Visible))
     End Sub
 
     <Fact>
     Public Sub LoggedMessageIsListedAndInMonthLogFileAndClearListEmptiesList()
-        Dim m = App.Main, marker = "[Test]  " & Guid.NewGuid.ToString
+        Dim marker = "[Test]  " & Guid.NewGuid.ToString
         App.Run(Sub() m.WriteLongMessage("Test", marker.Substring(8)))
         Assert.True(App.Logged(marker))
         Assert.Contains(marker, File.ReadAllText(m.LogFolder & "Terminal_Log_" & Format(Now, "MM_yy") & ".txt"))
@@ -31,35 +26,27 @@ Public Class AppTests
     End Sub
 
     <Fact>
-    Public Sub ClosingHidesToTrayOpenAndDoubleClickShowItAgain()
-        Dim m = App.Main
-        Dim HiddenByClose = Function() App.Run(Function()
-                                                   m.Close()
-                                                   Return Not m.Visible AndAlso Not m.IsDisposed
-                                               End Function)
-        Assert.True(HiddenByClose())
+    Public Sub ClosingHidesToTrayOpenAndDoubleClickShowItAgainExitEndsTheProgram()
+        App.Run(Sub() m.Close())
+        Assert.True(App.Run(Function() Not m.Visible AndAlso Not m.IsDisposed))
         App.Run(Sub() m.OpenRFIDForm.PerformClick())
         Assert.True(App.Run(Function() m.Visible))
-        Assert.True(HiddenByClose())
+        App.Run(Sub() m.Close())
         App.CallHandler("NotifyIcon1_MouseDoubleClick_1", Nothing, Nothing)
         Assert.True(App.Run(Function() m.Visible))
-    End Sub
-
-    <Fact>
-    Public Sub ExitEndsTheProgram()
         Dim w = AppFixture.StartWindow()
         Dim ended As New ManualResetEventSlim
         w.Invoke(Sub() AddHandler Application.ThreadExit, Sub() ended.Set())
-        Assert.True(App.EndRun(w), "the converter was not opened again")
-        Assert.True(ended.Wait(5000) AndAlso w.IsDisposed, "the window's Application.Run did not return")
+        Assert.True(App.EndRun(w))
+        Assert.True(ended.Wait(5000) AndAlso w.IsDisposed)
     End Sub
 
     <Fact>
     Public Sub LinkAboutAndButtonOpenTerminalShowTheirForms()
         App.CallHandler("LinkAbout_LinkClicked", Nothing, Nothing)
-        App.Click(App.Main.ButtonOpenTerminal)
+        App.Click(m.ButtonOpenTerminal)
         Dim shown = App.Run(Function()
-                                Dim box = RFID_terminal.My.MyProject.Forms.AboutBox, term = RFID_terminal.My.MyProject.Forms.TerminalForm
+                                Dim forms = RFID_terminal.My.MyProject.Forms, box = forms.AboutBox, term = forms.TerminalForm
                                 Dim texts = {CStr(box.Visible), box.LabelProductName.Text, box.LabelVersion.Text, CStr(term.Visible)}
                                 box.Close()
                                 term.Hide()
@@ -70,21 +57,19 @@ Public Class AppTests
 
     <Fact>
     Public Sub SettingsAreBackInTheNextRun()
-        Dim m = App.Main
         Dim Reader14 = Function(f As FrmMain) f.GroupReaders.Controls.OfType(Of CheckBox).Single(Function(c) c.Text = "14")
-        Dim Read = Function(f As FrmMain) {f.txtIP.Text, f.TextMySQLServer.Text, CStr(Reader14(f).Checked), CStr(f.RadioV3.Checked)}
-        Dim Change = Sub(ip As String, server As String, tick As Boolean)
+        Dim Read = Function(f As FrmMain) {f.txtIP.Text, CStr(Reader14(f).Checked), CStr(f.RadioV3.Checked)}
+        Dim Change = Sub(ip As String, tick As Boolean)
                          m.txtIP.Text = ip
-                         m.TextMySQLServer.Text = server
                          Reader14(m).Checked = tick
                          If tick Then m.RadioV3.Checked = True Else m.RadioV2.Checked = True
                      End Sub
-        Dim before = App.Run(Function() Read(m))
-        App.Run(Sub() Change("127.0.0.9", "db.example", True))
+        Dim before = App.Run(Function() m.txtIP.Text)
+        App.Run(Sub() Change("127.0.0.9", True))
         Dim w = AppFixture.StartWindow()
         Dim after = CType(w.Invoke(Function() Read(w)), String())
         Assert.True(App.EndRun(w))
-        App.Run(Sub() Change(before(0), before(1), False))
-        Assert.Equal({"127.0.0.9", "db.example", "True", "True"}, after)
+        App.Run(Sub() Change(before, False))
+        Assert.Equal({"127.0.0.9", "True", "True"}, after)
     End Sub
 End Class

@@ -1,105 +1,60 @@
-'Issue 5: the console server link: connect, disconnect, pings and the console's instructions.
+'Issue 5: the console link: connect, disconnect, pings, the console's instructions.
 <Collection("App")>
 Public Class ConsoleTests
+    Inherits AppTestBase
     Implements IDisposable
 
     Private Const Hello = "<connect><application>RFID Termilal</application></connect>|"
-    Private Const Output = "<output><reader>1</reader><green>on</green><relay1>on</relay1><relay2>off</relay2><relay3>off</relay3><relay4>off</relay4><timeout>1</timeout></output>"
-    Private ReadOnly App As AppFixture
-    Private ReadOnly m As FrmMain
     Private ReadOnly Console As New ConsoleListener
-    Private ReadOnly Tab As TabPage
-    Private ReadOnly Since As Integer
-    Private ReadOnly OldTanks As Object() = CType(Tanks.Clone(), Object())
+    Private ReadOnly Since As Integer = App.Run(Function() m.ListBox1.Items.Count) 'the test's first log line
 
-    Public Sub New(App As AppFixture)
-        Me.App = App
-        m = App.Main
-        Tab = App.Run(Function() m.MainTab.SelectedTab)
-        Since = App.Run(Function() m.ListBox1.Items.Count)
-        App.Run(Sub()
-                    m.txtIP.Text = "127.0.0.1"
-                    m.TxtPort.Text = CStr(AppFixture.ConsolePort)
-                    m.MainTab.SelectedTab = m.TCP_Cliend
-                End Sub)
-    End Sub
-
-    Private Sub Tick(Box As CheckBox, Value As Boolean)
-        App.Run(Sub() Box.Checked = Value)
-    End Sub
-
-    'The status strip, TerminalForm and the log (since the test began) show the link Online or Offline.
+    'The status strip, TerminalForm and the log show the link Online or Offline.
     Private Function Shows(Online As Boolean) As Boolean
         Return AppFixture.Eventually(Function() State().StartsWith("Conected with server!/") = Online AndAlso State().EndsWith(If(Online, "/Online", "/Offline")), 10) AndAlso
-            Logged(If(Online, "Conected with server!", "Lost connection with server"))
-    End Function
-
-    Private Function Logged(Text As String) As Boolean
-        Return App.WaitFor(Function() m.ListBox1.Items.Cast(Of String).Skip(Since).Any(Function(l) l.Contains(Text)))
-    End Function
-
-    Private Function Connected() As Boolean
-        Return Console.Got(Hello) AndAlso Shows(True)
+            App.Logged(If(Online, "Conected with server!", "Lost connection with server"), 10, Since)
     End Function
 
     Private Sub Connect()
-        Tick(m.CheckTCPCliect, True)
-        Assert.True(Connected())
-    End Sub
-
-    Private Sub Click(Button As Button)
-        App.Run(Sub() Button.PerformClick())
+        App.Tick(True, m.CheckTCPCliect)
+        Assert.True(Console.Got(Hello) AndAlso Shows(True))
     End Sub
 
     Private Function State() As String
         Return App.Run(Function() m.ToolStripStatusLabel2.Text & "/" & RFID_terminal.My.MyProject.Forms.TerminalForm.LabelState.Text)
     End Function
 
-    Private Function DeviceSaidAfter(Start As Integer, Text As String, Seconds As Double) As Boolean
-        Return AppFixture.Eventually(Function()
-                                         SyncLock App.DeviceLines
-                                             Return App.DeviceLines.Skip(Start).Any(Function(l) l.Contains(Text))
-                                         End SyncLock
-                                     End Function, Seconds)
-    End Function
-
     <Fact>
-    Public Sub TickingOrButtonsConnectAndDisconnect()
+    Public Sub ConnectingAgainRightAfterADisconnectStaysOnlineAndButtonsConnectAndDisconnect()
         Connect()
-        Tick(m.CheckTCPCliect, False)
+        App.Tick(False, m.CheckTCPCliect)
+        App.Tick(True, m.CheckTCPCliect)
+        Assert.True(AppFixture.Eventually(Function() Console.Connections = 2, 5))
+        Thread.Sleep(1000)
+        Assert.Equal("Conected with server!/Online", State())
+        Assert.True(Console.Got("|ping "))
+        Console.Send("ping 42")
+        Assert.True(App.WaitFor(Function() m.Received_Ping = "ping 42" AndAlso m.Auto_Ping))
+        App.Tick(False, m.CheckTCPCliect)
         Assert.True(Shows(False))
-        Click(m.btnconnect)
-        Assert.True(AppFixture.Eventually(Function() Console.Connections = 2, 5) AndAlso Shows(True))
-        Click(m.btndisconnect)
+        App.Click(m.btnconnect)
+        Assert.True(AppFixture.Eventually(Function() Console.Connections = 3, 5) AndAlso Shows(True))
+        App.Click(m.btndisconnect)
         Assert.True(AppFixture.Eventually(Function() State().EndsWith("/Offline"), 5))
         Assert.True(App.Run(Function() m.btnconnect.Enabled))
     End Sub
 
     <Fact>
-    Public Sub ConnectingAgainRightAfterADisconnectStaysOnline()
-        Connect()
-        Tick(m.CheckTCPCliect, False)
-        Tick(m.CheckTCPCliect, True)
-        Assert.True(AppFixture.Eventually(Function() Console.Connections = 2, 5))
-        Thread.Sleep(1000)
-        Assert.Equal("Conected with server!/Online", State())
-        Assert.True(Console.Got("|ping ", 5))
-        Console.Send("ping 42")
-        Assert.True(App.WaitFor(Function() m.Received_Ping = "ping 42" AndAlso m.Auto_Ping))
-    End Sub
-
-    <Fact>
     Public Sub HelloHasPasswordOnlyWithCheckPasswordAndIsXmlWithCheckPointCheck()
         App.Run(Sub() m.TextPassword.Text = "pw1")
-        Click(m.btnconnect)
-        Assert.True(Connected())
-        Click(m.btndisconnect)
-        Tick(m.CheckPassword, True)
-        Click(m.btnconnect)
+        App.Click(m.btnconnect)
+        Assert.True(Console.Got(Hello) AndAlso Shows(True))
+        App.Click(m.btndisconnect)
+        App.Tick(True, m.CheckPassword)
+        App.Click(m.btnconnect)
         Assert.True(Console.Got("|<connect><password>pw1</password><application>RFID Termilal</application></connect>|"))
-        Click(m.btndisconnect)
-        Tick(m.CheckPointCheck, True)
-        Click(m.btnconnect)
+        App.Click(m.btndisconnect)
+        App.Tick(True, m.CheckPointCheck)
+        App.Click(m.btnconnect)
         Assert.True(Console.Got("<Password>pw1</Password>"))
         Dim Xml = Console.Text.Substring(Console.Text.LastIndexOf("|") + 1)
         Assert.Contains("<application>RFID Termilal</application>", Xml)
@@ -120,28 +75,22 @@ Public Class ConsoleTests
 
     <Fact>
     Public Sub OutputSetsShowsAndAfterTimeoutClearsReaderOutputs()
-        App.Run(Sub()
-                    m.ComboLEDOut.SelectedIndex = 0
-                    m.IndicatorGreen.Image = RFID_terminal.My.Resources.ledCornerGray
-                    m.OutLED1.Image = RFID_terminal.My.Resources.ledCornerGray
-                End Sub)
         Connect()
         Dim Start = App.DeviceLines.Count
-        Console.Send(Output)
-        Assert.True(DeviceSaidAfter(Start, "reader 01 outputs 0x11", 5))
+        Console.Send("<output><reader>1</reader><green>on</green><relay1>on</relay1><relay2>off</relay2><relay3>off</relay3><relay4>off</relay4><timeout>1</timeout></output>")
+        Assert.True(App.DeviceSaid("reader 01 outputs 0x11", 5, Start))
         Assert.True(App.WaitFor(Function() AppFixture.LedColor(m.IndicatorGreen.Image) = AppFixture.Green AndAlso
             AppFixture.LedColor(m.OutLED1.Image) = AppFixture.Green AndAlso AppFixture.LedColor(m.OutLED2.Image) <> AppFixture.Green))
-        Assert.False(DeviceSaidAfter(Start, "reader 01 outputs 0x00", 0.5))
-        Assert.True(DeviceSaidAfter(Start, "reader 01 outputs 0x00", 5))
+        Assert.False(App.DeviceSaid("reader 01 outputs 0x00", 0.5, Start))
+        Assert.True(App.DeviceSaid("reader 01 outputs 0x00", 5, Start))
     End Sub
 
     <Fact>
     Public Sub PricesFillTanksAndReadingGoesOnAfterABadOrSplitMessage()
         Connect()
         Console.Send("<output><reader>1</reader>")
-        Assert.True(Logged("[XML Instruction]"))
-        Dim Part = System.Text.Encoding.UTF8.GetBytes("<prices><tank1>1.459</tank1><tank3>1.2")
-        Console.Client.GetStream.Write(Part, 0, Part.Length)
+        Assert.True(App.Logged("[XML Instruction]", 10, Since))
+        Console.Send("<prices><tank1>1.459</tank1><tank3>1.2", "")
         Thread.Sleep(300)
         Console.Send("99</tank3></prices>|ping 07")
         Assert.True(App.WaitFor(Function() m.Received_Ping = "ping 07"))
@@ -159,8 +108,6 @@ Public Class ConsoleTests
                 End Sub)
         App.WaitFor(Function() Not m.BackgroundWorker2.IsBusy)
         App.CallHandler("btndisconnect_Click", m, EventArgs.Empty)
-        App.Run(Sub() m.MainTab.SelectedTab = Tab)
         Console.Dispose()
-        Array.Copy(OldTanks, Tanks, OldTanks.Length)
     End Sub
 End Class

@@ -1,23 +1,13 @@
 Imports MySql.Data.MySqlClient
 
-'Issue 7: the console's transaction XML files archived into MySQL (MariaDB, database rfid_test).
+'Issue 7: the console's transaction XML files archived into MySQL.
 <Collection("App")>
 Public Class MySqlTests
+    Inherits AppTestBase
     Implements IDisposable
-    Private ReadOnly App As AppFixture, M As FrmMain
-    Private Old, OldLabel As String, OldTab As TabPage
+    Private ReadOnly Old As String = App.Run(Function() Folder_transactions)
+    Private ReadOnly OldLabel As String = App.Run(Function() m.LabelXMLPath.Text)
     Private ReadOnly Dir As String = Directory.CreateDirectory(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), "xml", Guid.NewGuid.ToString("N"))).FullName
-
-    Public Sub New(App As AppFixture)
-        Me.App = App
-        M = App.Main
-        App.Run(Sub()
-                    Old = Folder_transactions
-                    OldLabel = M.LabelXMLPath.Text
-                    OldTab = M.MainTab.SelectedTab
-                    M.MainTab.SelectedTab = M.MySQL
-                End Sub)
-    End Sub
 
     Private Shared Function Sql(Text As String) As Object
         Using c As New MySqlConnection("server=localhost;user id=rfid;password=rfid;database=rfid_test;pooling=false")
@@ -26,7 +16,7 @@ Public Class MySqlTests
         End Using
     End Function
 
-    'A transaction file of the console: 16 columns, or 18 with TagNumber and Code.
+    'A transaction file: 16 columns, or 18 with TagNumber and Code.
     Private Function Put(Name As String, Seq As Integer, Optional Tag As Boolean = False, Optional Change As Func(Of String, String) = Nothing) As String
         Dim x = "<Transactions><Transaction><TransSeqNum>" & Seq & "</TransSeqNum><GradeID>2</GradeID><Product>Αμόλυβδη 95</Product><VolumeLt>20.50</VolumeLt>" &
             "<MoneyEu>35.87</MoneyEu><MoneyEuClean>28.93</MoneyEuClean><MoneyEuVat>6.94</MoneyEuVat><VatPerc>24.00</VatPerc><FpID>3</FpID><NozzleID>1</NozzleID>" &
@@ -38,33 +28,21 @@ Public Class MySqlTests
     End Function
 
     Private Function Count(Text As String) As Integer
-        Return App.Run(Function() M.ListBox1.Items.Cast(Of String).Count(Function(l) l.Contains(Text)))
+        Return App.Run(Function() m.ListBox1.Items.Cast(Of String).Count(Function(l) l.Contains(Text)))
     End Function
 
     Private Function Led() As Color
-        Return App.Run(Function() AppFixture.LedColor(M.LedMySQLServer.Image))
+        Return App.Run(Function() AppFixture.LedColor(m.LedMySQLServer.Image))
     End Function
-
-    Private Sub Click(Button As Button)
-        App.Run(Sub() Button.PerformClick())
-    End Sub
 
     'Ticks CheckMySQL, with a new empty table.
     Private Sub Connect()
         Sql("drop table if exists transactions")
         App.Run(Sub()
-                    M.TextMySQLServer.Text = "localhost"
-                    M.TextDatabase.Text = "rfid_test"
-                    M.TextDbUser.Text = "rfid"
-                    M.TextDbPassword.Text = "rfid"
-                    M.CheckMySQL.Checked = True
-                End Sub)
-    End Sub
-
-    Private Sub Scan()
-        App.Run(Sub()
-                    Folder_transactions = Dir
-                    M.Button1.PerformClick()
+                    m.TextDatabase.Text = "rfid_test"
+                    m.TextDbUser.Text = "rfid"
+                    m.TextDbPassword.Text = "rfid"
+                    m.CheckMySQL.Checked = True
                 End Sub)
     End Sub
 
@@ -74,46 +52,28 @@ Public Class MySqlTests
         Connect()
         Assert.Equal(AppFixture.Green, Led)
         Assert.Equal(connected + 1, Count("Database Connected"))
-        Assert.Equal(1L, Sql("select count(*) from information_schema.tables where table_schema='rfid_test' and table_name='transactions'"))
-        App.Run(Sub() M.TextDbPassword.Text = "wrong")
-        Click(M.ButMySQLOpen)
-        Click(M.ButMySQLOpen)
+        Assert.Equal(0L, Sql("select count(*) from transactions"))
+        App.Run(Sub() m.TextDbPassword.Text = "wrong")
+        App.Click(m.ButMySQLOpen)
+        App.Click(m.ButMySQLOpen)
         Assert.Equal(AppFixture.Red, Led)
         Assert.Equal(1, Count("Access denied"))
-        App.Run(Sub() M.TextDbPassword.Text = "rfid")
-        Click(M.ButMySQLOpen)
+        App.Run(Sub() m.TextDbPassword.Text = "rfid")
+        App.Click(m.ButMySQLOpen)
         Assert.Equal(AppFixture.Green, Led)
-        Click(M.ButtMySQLClose)
+        App.Click(m.ButtMySQLClose)
         Assert.Equal(AppFixture.Red, Led)
         Assert.Equal(ConnectionState.Closed, RFID_terminal.MySQL.conn.State)
     End Sub
 
-    'BtnXMLFolder's dialog, answered from another thread: its tree (Desktop, home folder) selects Dir as a click on it does, then OK.
-    Private Sub ChooseFolder()
-        Dim answer = Task.Run(Sub()
-                                  AppFixture.Eventually(Function() App.Run(Function() Application.OpenForms.Cast(Of Form).Any(Function(f) f.Modal)), 10)
-                                  App.Run(AddressOf PickDir)
-                              End Sub)
-        Click(M.BtnXMLFolder)
-        answer.Wait()
-    End Sub
-
-    Private Sub PickDir()
-        Dim dialog = Application.OpenForms.Cast(Of Form).First(Function(f) f.Modal)
+    'Selects Dir in BtnXMLFolder's dialog, as a click in its tree does, then OK.
+    Private Sub PickDir(Dialog As Form)
         Try
-            Dim tree As Object = dialog.Controls.OfType(Of TreeView).First
+            Dim tree As Object = Dialog.Controls.OfType(Of TreeView).First
             tree.SelectedPath = Dir
         Finally
-            dialog.AcceptButton.PerformClick()
+            Dialog.AcceptButton.PerformClick()
         End Try
-    End Sub
-
-    <Fact>
-    Public Sub XmlFolderIsChosenAndStored()
-        ChooseFolder()
-        Assert.Equal(Dir, App.Run(Function() Folder_transactions))
-        Assert.Equal(Dir, GetSetting("RFID_Terminal", "StartUp", "Folder_XML", ""))
-        Assert.Equal("Folder Path: " & Dir, App.Run(Function() M.LabelXMLPath.Text))
     End Sub
 
     <Fact>
@@ -129,8 +89,9 @@ Public Class MySqlTests
         App.Run(Sub()
                     Dim p = RFID_terminal.My.MyProject.Forms.FrmProgress
                     AddHandler p.VisibleChanged, Sub() If p.Visible Then shown = p.ProgressBar.Maximum
+                    Folder_transactions = Dir
                 End Sub)
-        Scan()
+        App.Click(m.Button1)
         Assert.Equal(13, shown)
         Assert.Equal(10L, Sql("select count(*) from transactions"))
         Assert.Equal(5L, Sql("select count(*) from transactions where Tagnumber is null"))
@@ -143,12 +104,15 @@ Public Class MySqlTests
     End Sub
 
     <Fact>
-    Public Sub FileDroppedWhileConnectedIsRecordedAtOnce()
+    Public Sub XmlFolderIsChosenAndStoredAndAFileDroppedThereWhileConnectedIsRecordedAtOnce()
         Connect()
-        App.Run(Sub() M.TimerMySql.Stop())
-        ChooseFolder()
+        App.Run(Sub() m.TimerMySql.Stop())
+        App.ClickAndAnswer(m.BtnXMLFolder, AddressOf PickDir)
+        Assert.Equal(Dir, App.Run(Function() Folder_transactions))
+        Assert.Equal(Dir, GetSetting("RFID_Terminal", "StartUp", "Folder_XML", ""))
+        Assert.Equal("Folder Path: " & Dir, App.Run(Function() m.LabelXMLPath.Text))
         Dim f = Put("T21.xml", 21)
-        Assert.True(AppFixture.Eventually(Function() Not File.Exists(f), 5), "the dropped file was not recorded")
+        Assert.True(AppFixture.Eventually(Function() Not File.Exists(f), 5))
         Assert.Equal(1L, Sql("select count(*) from transactions where TransSeqNum=21"))
     End Sub
 
@@ -159,24 +123,20 @@ Public Class MySqlTests
         App.Run(Sub() Folder_transactions = Dir)
         Sql("kill " & RFID_terminal.MySQL.conn.ServerThread)
         Dim f = Put("T31.xml", 31)
-        App.Run(Sub() M.TimerMySql.Interval = 300)
-        Try
-            Assert.True(App.Logged("Connection with server is lost"))
-            Assert.True(App.WaitFor(Function() Count("Database Connected") > connected))
-            Assert.True(AppFixture.Eventually(Function() Not File.Exists(f), 5), "the folder was not scanned")
-            Assert.Equal(1L, Sql("select count(*) from transactions where TransSeqNum=31"))
-        Finally
-            App.Run(Sub() M.TimerMySql.Interval = 10000)
-        End Try
+        App.Run(Sub() m.TimerMySql.Interval = 300)
+        Assert.True(App.Logged("Connection with server is lost"))
+        Assert.True(App.WaitFor(Function() Count("Database Connected") > connected))
+        Assert.True(AppFixture.Eventually(Function() Not File.Exists(f), 5))
+        Assert.Equal(1L, Sql("select count(*) from transactions where TransSeqNum=31"))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         App.Run(Sub()
-                    M.CheckMySQL.Checked = False
-                    M.MainTab.SelectedTab = OldTab
+                    m.CheckMySQL.Checked = False
+                    m.TimerMySql.Interval = 10000
                     Folder_transactions = Old
-                    M.LabelXMLPath.Text = OldLabel
-                    If Not Directory.Exists(Old) Then M.FileSystemWatcher1.EnableRaisingEvents = False
+                    m.LabelXMLPath.Text = OldLabel
+                    If Not Directory.Exists(Old) Then m.FileSystemWatcher1.EnableRaisingEvents = False
                 End Sub)
         SaveSetting("RFID_Terminal", "StartUp", "Folder_XML", Old)
     End Sub

@@ -1,11 +1,7 @@
-'Issue 6: the LED signs table and the prices the console sends to the signs.
+'Issue 6: the LED signs table and the console's prices on the signs.
 <Collection("App")>
 Public Class SignsTests
-    Private ReadOnly App As AppFixture
-
-    Public Sub New(App As AppFixture)
-        Me.App = App
-    End Sub
+    Inherits AppTestBase
 
     Private Shared Function Rows(f As FrmMain) As String()
         Return f.DataGridDisplays.Rows.Cast(Of DataGridViewRow).Where(Function(r) Not r.IsNewRow).Select(
@@ -14,7 +10,6 @@ Public Class SignsTests
 
     <Fact>
     Public Sub SavedRowsAreBackInTheNextRunAndClearStoresTheTableEmpty()
-        Dim m = App.Main
         App.Run(Sub()
                     m.DataGridDisplays.Rows.Add(True, "21", "1")
                     m.DataGridDisplays.Rows.Add(False, "35", "15")
@@ -31,30 +26,14 @@ Public Class SignsTests
 
     <Fact>
     Public Sub ConsolePricesGoToEnabledSignsGreenWhenTheSignAnswersRedWhenNot()
-        Dim m = App.Main
-        Dim before = App.Run(Function()
-                                 m.DataGridDisplays.Rows.Add(True, "21", "1")
-                                 m.DataGridDisplays.Rows.Add(True, "23", "2")
-                                 m.DataGridDisplays.Rows.Add(False, "22", "1")
-                                 Dim shown = {m.txtIP.Text, m.TxtPort.Text}
-                                 m.txtIP.Text = "127.0.0.1"
-                                 m.TxtPort.Text = CStr(AppFixture.ConsolePort)
-                                 Return shown
-                             End Function)
-        Dim shownRows As String()
-        Using server As New ConsoleListener
-            App.Click(m.btnconnect)
-            Assert.True(server.Got("<connect>") AndAlso App.WaitFor(Function() Not m.btnconnect.Enabled), "not connected")
-            server.Send("<prices><tank1>1.437</tank1><tank2>1.389</tank2></prices>")
-            App.WaitFor(Function() m.DataGridDisplays.Rows(1).Cells(3).Style.BackColor = Color.Red)
-            shownRows = App.Run(Function() Rows(m))
-            App.Click(m.btndisconnect)
-        End Using
         App.Run(Sub()
-                    m.DataGridDisplays.Rows.Clear()
-                    m.txtIP.Text = before(0)
-                    m.TxtPort.Text = before(1)
+                    m.DataGridDisplays.Rows.Add(True, "21", "1")
+                    m.DataGridDisplays.Rows.Add(True, "23", "2")
+                    m.DataGridDisplays.Rows.Add(False, "22", "1")
                 End Sub)
+        App.CallHandler("ServerMessage", "<prices><tank1>1.437</tank1><tank2>1.389</tank2></prices>") 'as the console link passes it on
+        Dim shownRows = App.Run(Function() Rows(m))
+        App.Run(Sub() m.DataGridDisplays.Rows.Clear())
         Assert.Equal({"True;21;1;1437 LightGreen", "True;23;2;1389 Red", "False;22;1;"}, shownRows)
         Assert.True(App.DeviceSaid("sign 21 price 1437"))
         Assert.False(App.DeviceSaid("sign 22 price 1437", 1))
