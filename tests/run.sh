@@ -19,6 +19,7 @@ base=$RFID_PORT_BASE
 export FTD2XX_DEVICES="SELTATRO RFID,00000002,$((base + 1));SELTATRO RFID,00000010,$((base + 2));SELTATRO RFID,00000005,$((base + 5))"
 export HOME=$(mktemp -d)   # the program's settings and folders start empty
 status=0
+rm -f build/results.xml
 LD_PRELOAD=$PWD/build/libptyshim.so xvfb-run -a -n $((base / 100)) mono "$runner" build/tests/RFIDterminal.Tests.dll -noshadow -xml build/results.xml "$@" || status=$?
 python3 - <<'PY'
 import xml.etree.ElementTree as ET
