@@ -287,8 +287,10 @@ Partial Public Class FrmMain
     '*****************************************************************
     Public Function SendMessageToReader(Reader As Integer, Line As Integer, Text As String) As Boolean
 
+        Terminal_USB_Busy = True ' no reader poll cuts in before the answer
         SendSerial(Chr(1) & "U" & Chr(170) & Format(Reader, "00") & Chr(162) & Line & Strings.Left(Text, 16) & Chr(4))
-        Return TerminalAnswerOK(Reader)
+        SendMessageToReader = TerminalAnswerOK(Reader)
+        Terminal_USB_Busy = False
 
     End Function
 

@@ -659,6 +659,7 @@ Partial Public Class FrmMain
 
             Catch ex As Exception
                 WriteLongMessage("fueloMat ComPort", ex.Message.ToString)
+                FuelomatLED.Image = My.Resources.ledCornerRed
 
             End Try
 

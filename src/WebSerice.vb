@@ -54,6 +54,7 @@ Module WebSerice
             response = DirectCast(request.GetResponse(), HttpWebResponse)
             reader = New StreamReader(response.GetResponseStream())
             html_feed = reader.ReadToEnd() 'Data received
+            response.Close() ' frees the connection for the next request
             ' Only this exact body marks the credentials as rejected; any other reply counts as
             ' accepted.
             If html_feed = "Incorrect Credentials" Then
