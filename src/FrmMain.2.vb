@@ -738,8 +738,9 @@ OUTTIME:
                         End If
                         Got_RFID(reader - 1) = card
                         LastRFIDTime(reader - 1) = Now
-                    ElseIf Mid(answer, 5, 1) = "K" AndAlso ConverPressedKey(CInt(Val(Mid(answer, 6, 10)))) IsNot Nothing Then
-                        found.Add(Tuple.Create(reader, ConverPressedKey(CInt(Val(Mid(answer, 6, 10)))), False))
+                    ElseIf Mid(answer, 5, 1) = "K" Then
+                        Dim pressed As String = ConverPressedKey(CInt(Val(Mid(answer, 6, 10))))
+                        If pressed IsNot Nothing Then found.Add(Tuple.Create(reader, pressed, False))
                     End If
 
                 End If

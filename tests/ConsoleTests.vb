@@ -52,6 +52,7 @@ Public Class ConsoleTests
         App.Tick(True, m.CheckPassword)
         App.Click(m.btnconnect)
         Assert.True(Console.Got("|<connect><password>pw1</password><application>RFID Termilal</application></connect>|"))
+        Assert.True(App.WaitFor(Function() Not m.BackgroundWorker2.IsBusy))
         App.Click(m.btndisconnect)
         App.Tick(True, m.CheckPointCheck)
         App.Click(m.btnconnect)
