@@ -704,6 +704,7 @@ Partial Public Class FrmMain
     End Sub
 
     Private Sub FileSystemWatcher1_Created(ByVal sender As Object, ByVal e As System.IO.FileSystemEventArgs) Handles FileSystemWatcher1.Created
+        If e.Name.Contains("Error_") OrElse e.Name.Contains("Duplicate_") Then Exit Sub 'Mono reports a rename as Created
         Thread.Sleep(100)
 
         Global.RFID_terminal.MySQL.CheckFileRecord(Folder_transactions & "\" & e.Name)

@@ -140,6 +140,7 @@ Module MySQL
 
     Public Sub ScanAllFile()
 
+        If conn Is Nothing Then Exit Sub ' no connection opened yet
         If Directory.Exists(Publics.Folder_transactions) Then
             If conn.State() = False Then Exit Sub
 

@@ -41,10 +41,7 @@ Public Class AppFixture
 
     'Exits a window of StartWindow; waits until the bus converter is open again.
     Public Function EndRun(Window As FrmMain) As Boolean
-        Window.Invoke(Sub()
-                          Window.NotifyIcon1.Dispose() 'Mono leaves it out of components
-                          Window.ExitRFIDTerminal.PerformClick()
-                      End Sub)
+        Window.Invoke(Sub() Window.ExitRFIDTerminal.PerformClick())
         Return WaitFor(Function() FT_GetQueueStatus(lngHandle_terminal, 0) = 0, 15)
     End Function
 
@@ -152,7 +149,7 @@ Public Class AppFixture
     Public Shared ReadOnly Red As Color = Color.FromArgb(220, 0, 0)
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Run(Sub() Main.NotifyIcon1.Dispose()) 'else its finalizer reaches the closed display
+        Run(Sub() Main.ExitRFIDTerminal.PerformClick()) 'the window disposes its tray icon, else the process never ends
         If Not Devices.HasExited Then StopDevices()
     End Sub
 End Class

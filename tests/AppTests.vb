@@ -26,7 +26,7 @@ Public Class AppTests
     End Sub
 
     <Fact>
-    Public Sub ClosingHidesToTrayOpenAndDoubleClickShowItAgainExitEndsTheProgram()
+    Public Sub ClosingHidesToTrayOpenAndDoubleClickShowItAgainExitEndsTheProgramAndItsTrayIcon()
         App.Run(Sub() m.Close())
         Assert.True(App.Run(Function() Not m.Visible AndAlso Not m.IsDisposed))
         App.Run(Sub() m.OpenRFIDForm.PerformClick())
@@ -36,9 +36,13 @@ Public Class AppTests
         Assert.True(App.Run(Function() m.Visible))
         Dim w = AppFixture.StartWindow()
         Dim ended As New ManualResetEventSlim
-        w.Invoke(Sub() AddHandler Application.ThreadExit, Sub() ended.Set())
+        Dim trayGone = False
+        w.Invoke(Sub()
+                     AddHandler Application.ThreadExit, Sub() ended.Set()
+                     AddHandler w.NotifyIcon1.Disposed, Sub() trayGone = True
+                 End Sub)
         Assert.True(App.EndRun(w))
-        Assert.True(ended.Wait(5000) AndAlso w.IsDisposed)
+        Assert.True(ended.Wait(5000) AndAlso w.IsDisposed AndAlso trayGone)
     End Sub
 
     <Fact>

@@ -114,6 +114,24 @@ Public Class MySqlTests
         Dim f = Put("T21.xml", 21)
         Assert.True(AppFixture.Eventually(Function() Not File.Exists(f), 5))
         Assert.Equal(1L, Sql("select count(*) from transactions where TransSeqNum=21"))
+        Dim errors = Count("Find error in file")
+        Put("T21a.xml", 21)
+        Put("bad.xml", 22, Change:=Function(x) x.Remove(60))
+        Thread.Sleep(3000) 'a name the program gave is not recorded again
+        Assert.Equal({"Duplicate_T21a.xml", "Error_bad.xml"}, Directory.GetFiles(Dir).Select(Function(n) Path.GetFileName(n)).OrderBy(Function(n) n, StringComparer.Ordinal))
+        Assert.Equal(errors + 1, Count("Find error in file"))
+    End Sub
+
+    <Fact>
+    Public Sub ScanFolderBeforeAnyConnectionScansNothing()
+        Dim f = Put("T41.xml", 41), old = RFID_terminal.MySQL.conn
+        App.Run(Sub()
+                    RFID_terminal.MySQL.conn = Nothing
+                    Folder_transactions = Dir
+                End Sub)
+        App.Click(m.Button1)
+        Assert.True(App.Run(Function() m.Visible) AndAlso File.Exists(f))
+        App.Run(Sub() RFID_terminal.MySQL.conn = old)
     End Sub
 
     <Fact>
