@@ -205,6 +205,7 @@ Partial Public Class FrmMain
 
         Dim BytesAvailable As Integer
 
+        If IsNumeric(TextBox_Addr.Text) = False Or IsNumeric(TextNewAddr.Text) = False Or IsNumeric(TextNewTimeout.Text) = False Then Exit Sub
         strOldAddr = Format(CInt(TextBox_Addr.Text), "00")
         strNewAddr = Format(CInt(TextNewAddr.Text), "00")
         strNewTimeOut = Format(CInt(TextNewTimeout.Text), "00")
@@ -247,6 +248,9 @@ Partial Public Class FrmMain
                 End If
 
             Catch ex As Exception
+                WriteLongMessage("Sending to Reader", ex.Message)
+                ToolStripStatusLabel1.Text = "No response..."
+                ToolStripStatusLabel1.BackColor = Color.Red
                 ToolStripUSB.Image = My.Resources.ledCornerRed
             End Try
         End If
@@ -256,6 +260,7 @@ Partial Public Class FrmMain
     Private Sub Button_Test_Click(sender As Object, e As EventArgs) Handles Button_Test.Click
 
         'Polls the reader at TextBox_Addr; any valid reply means it is there
+        If IsNumeric(TextBox_Addr.Text) = False Then Exit Sub
         SendSerial(Chr(1) & "U" & Chr(170) & Format(CInt(TextBox_Addr.Text), "00") & Chr(161) & Chr(4))
 
         If Received_Answer(17, 300) <> "No Anwer..." Then
@@ -537,7 +542,7 @@ OUTTIME:
 
         Threading.Thread.Sleep(1000)
 
-        ListBoxFuelomat.Items.Clear()
+        If InvokeRequired Then Invoke(New MethodInvoker(Sub() ListBoxFuelomat.Items.Clear())) Else ListBoxFuelomat.Items.Clear()
         Exit Sub
 
     End Sub

@@ -185,7 +185,7 @@ Partial Public Class FrmMain
                     BackgroundWorker2.WorkerSupportsCancellation = True
                     BackgroundWorker2.RunWorkerAsync()
                 ElseIf client.Connected = False Then
-                    client.Close()
+                    DoDisconnect()
                     ConnectionStatus("Disconnected")
                 End If
 
@@ -541,12 +541,12 @@ Partial Public Class FrmMain
     End Sub
 
     Private Sub TextNewTimeout_MouseHover(ByVal sender As Object, ByVal e As System.EventArgs) Handles TextNewTimeout.MouseHover
-        Dim ToolTip1 As New ToolTip()
+        Static ToolTip1 As New ToolTip()
         ToolTip1.SetToolTip(TextNewTimeout, "Time out RFID inserted (100ms or 0,1s / unit)")
     End Sub
 
     Private Sub Label6_MouseHover(ByVal sender As Object, ByVal e As System.EventArgs) Handles Label6.MouseHover
-        Dim ToolTip1 As New ToolTip()
+        Static ToolTip1 As New ToolTip()
         ToolTip1.SetToolTip(Label6, "Time out RFID inserted (100ms or 0,1s / unit)")
 
     End Sub
@@ -729,7 +729,9 @@ Partial Public Class FrmMain
 
     Private Sub ComboComFuelomat_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ComboComFuelomat.SelectedIndexChanged
         SaveSetting("RFID_Terminal", "StartUp", "ComboComFuelomat", ComboComFuelomat.SelectedIndex)
+        SerialFuelomat.Close() 'an open port's name can't be changed
         SerialFuelomat.PortName = ComboComFuelomat.SelectedItem
+        If CheckFuelomat.Checked Then CheckFuelomat_CheckedChanged_1(CheckFuelomat, e) 'opens the new port
     End Sub
 
     Private Sub SerialFuelomat_ErrorReceived(ByVal sender As System.Object, ByVal e As System.IO.Ports.SerialErrorReceivedEventArgs) Handles SerialFuelomat.ErrorReceived

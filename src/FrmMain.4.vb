@@ -115,6 +115,7 @@ Partial Public Class FrmMain
     End Sub
 
     Private Sub ButtonTestDisplay_Click(sender As Object, e As EventArgs) Handles ButtonTestDisplay.Click
+        If IsNumeric(TextBoxAdd.Text) = False Then Exit Sub
         Dim AddressOfDisplay = CInt(TextBoxAdd.Text)
         TextBoxTest.Text = "Replay..."
         ' The test succeeds only if the reply contains Chr(2) & "U". The raw reply is then shown.
@@ -129,6 +130,7 @@ Partial Public Class FrmMain
     End Sub
 
     Private Sub ButtonSetDisplay_Click(sender As Object, e As EventArgs) Handles ButtonSetDisplay.Click
+        If IsNumeric(TextBoxAdd.Text) = False Or IsNumeric(TextBoxNewAdd.Text) = False Then Exit Sub
         Dim AddressOfDisplay = CInt(TextBoxAdd.Text)
         Dim NewAddressOfDisplay = CInt(TextBoxNewAdd.Text)
         Dim msg = Chr(&H1) & "U" & Chr(170) & Format(AddressOfDisplay, "00") & Chr(177) &
@@ -205,13 +207,13 @@ Partial Public Class FrmMain
 
     Private Sub TimerStopwatchReader_Tick(sender As Object, e As System.EventArgs) Handles TimerStopwatchReader.Tick
         ' Only one reader is serviced per tick, and reader 0 takes priority. Both readers share
-        ' ReaderStopwatch0. A timeout is cleared only after the relay clear succeeds, so a failed
-        ' clear is retried on the next tick.
+        ' ReaderStopwatch0, which stops only when neither has a timeout left. A timeout is cleared
+        ' only after the relay clear succeeds, so a failed clear is retried on the next tick.
         If ReaderTimeOuts(0) > 0 Then
             If TimeSpan.FromSeconds(ReaderTimeOuts(0)) < ReaderStopwatch0.Elapsed Then
                 If SendClearRelays(1) = True Then
                     ReaderTimeOuts(0) = 0
-                    ReaderStopwatch0.Stop()
+                    If ReaderTimeOuts(1) = 0 Then ReaderStopwatch0.Stop()
                 End If
             End If
         ElseIf ReaderTimeOuts(1) > 0 Then
@@ -237,7 +239,7 @@ Partial Public Class FrmMain
             Publics.SendSerial(msg_c)
             If TerminalAnswerOK(Reader) Then
                 ToolStripStatusLabel1.Text = "Response OK!"
-                SendMessageToReader(1, 1, "Ready!")
+                SendMessageToReader(Reader, 1, "Ready!")
                 Terminal_USB_Busy = False
                 Return True
             Else
@@ -279,8 +281,9 @@ Partial Public Class FrmMain
     End Sub
 
     ''' <summary>
-    ''' If the web request fails, the employee list is read from the cached jsonlist.txt. In either
-    ''' case the list is written back to that file, so a successful online load refreshes the cache.
+    ''' If the web request fails, the employee list is read from the cached jsonlist.txt (empty when
+    ''' there is none yet). In either case the list is written back to that file, so a successful
+    ''' online load refreshes the cache.
     ''' </summary>
     Private Sub GetRFIDUsers()
         OnlineAttendance.Image = My.Resources.ledCornerOrange
@@ -289,7 +292,7 @@ Partial Public Class FrmMain
         If WebRequestOk = False Then
             OnlineAttendance.Image = My.Resources.ledCornerRed
             EmplMainMessage.LCDLine1 = "Off Line"
-            response = File.ReadAllText(SettingsFolder & "jsonlist.txt")
+            response = If(File.Exists(SettingsFolder & "jsonlist.txt"), File.ReadAllText(SettingsFolder & "jsonlist.txt"), "[]")
         Else
             OnlineAttendance.Image = My.Resources.ledCornerGreen
             EmplMainMessage.LCDLine1 = "On Line"
@@ -297,14 +300,14 @@ Partial Public Class FrmMain
         EmplMainMessage.Enable = True
         values = JsonConvert.DeserializeObject(Of Object)(response)
         ListEmployee.Items.Clear()
-        ' The employee list only grows. When fewer entries come back than before, the extra
-        ' entries keep their old data.
+        ' The employee list takes the length of the new one; the entries it keeps keep their state.
         If emploees.Count < values.count Then
             I = values.count - emploees.Count
             For A = 0 To I - 1
                 emploees.Add(New emploee)
             Next
         End If
+        emploees.RemoveRange(values.count, emploees.Count - values.count)
         I = 0
         For Each v In values
             ListEmployee.Items.Add(v("first_name") & " " & v("last_name") & " " & v("em_code"))

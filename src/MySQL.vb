@@ -28,8 +28,8 @@ Module MySQL
         Dim password As String = FrmMain.TextDbPassword.Text
         Dim CharSet = "utf8"
 
-        conn = New MySqlConnection(ConnectionString)
         If conn IsNot Nothing Then conn.Close()
+        conn = New MySqlConnection(ConnectionString)
         ' With pooling off, Close really ends the server session, so a later Open starts a new
         ' one.
         ConnectionString = String.Format("server={0}; user id={1}; password={2}; database={3}; CharSet={4}; pooling=false;", server, username, password, database, CharSet)
@@ -96,7 +96,7 @@ Module MySQL
 #Region "Create tables"
             Try
                 ' There is no IF NOT EXISTS, so an existing table raises a MySqlException that is
-                ' only logged, and the index step still runs.
+                ' only logged, and the index step is left out: the table has its index already.
                 cmd.ExecuteNonQuery()
 
 
@@ -104,6 +104,7 @@ Module MySQL
             Catch ex As MySqlException
 
                 FrmMain.WriteLongMessage("MySQL", ex.Message.ToString)
+                Exit Sub
             End Try
 #End Region
 
@@ -216,12 +217,18 @@ Module MySQL
 
     ''' <summary>
     ''' Returns "OK", "Duplicate", "Error" (unreadable or incomplete file) or "Server_Error" (not
-    ''' connected, or the insert failed).
+    ''' connected, the insert failed, or the file can't be opened now).
     ''' </summary>
     Public Function FileRecord(ByRef File As String) As String
 
         '             -----------Create a Data from File------------
-        Dim reader = XmlReader.Create(File, New XmlReaderSettings())
+        Dim reader As XmlReader
+        Try
+            reader = XmlReader.Create(File, New XmlReaderSettings())
+        Catch ex As IOException ' still held by its writer, or gone since the folder was listed
+            FrmMain.WriteLongMessage("MySQL", ex.Message.ToString)
+            Return "Server_Error"
+        End Try
         Dim values As String() = Nothing
         Try
             Dim dataSet As New DataSet

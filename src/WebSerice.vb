@@ -48,6 +48,7 @@ Module WebSerice
             request.CookieContainer = CookieContainer
             Dim randStream As Stream = request.GetRequestStream
             randStream.Write(message, 0, message.Length)
+            randStream.Close()
 
             'Get the respose from the web page'
 

@@ -6,12 +6,12 @@ Public Class AttendanceTests
     Private ReadOnly App As AppFixture
     Private ReadOnly Server As Process
     Private ReadOnly Said As New List(Of String)
+    Private ReadOnly Employees As String = Path.GetTempFileName()
 
     Public Sub New(App As AppFixture)
         Me.App = App
-        Dim employees = Path.GetTempFileName()
-        File.WriteAllText(employees, "[{""em_code"":""E71"",""em_rfid"":""0000007101"",""first_name"":""Ann"",""last_name"":""Lee""}]")
-        Server = AppFixture.StartStub("attendance_server.py", "--port " & (AppFixture.PortBase + 20) & " --token t0ken --employees " & employees, Said)
+        File.WriteAllText(Employees, "[{""em_code"":""E71"",""em_rfid"":""0000007101"",""first_name"":""Ann"",""last_name"":""Lee""}]")
+        Server = AppFixture.StartStub("attendance_server.py", "--port " & (AppFixture.PortBase + 20) & " --token t0ken --employees " & Employees, Said)
         Settings("http://127.0.0.1:" & (AppFixture.PortBase + 20), True)
     End Sub
 
@@ -71,6 +71,8 @@ Public Class AttendanceTests
         Server.Kill()
         Assert.Equal("Ann Lee E71 red", Refresh("t0ken"))
         Shown("Off Line", start)
+        File.Delete(App.Main.SettingsFolder & "jsonlist.txt") 'as on a first run
+        Assert.Equal(" red", Refresh("t0ken"))
     End Sub
 
     <Fact>
@@ -99,6 +101,10 @@ Public Class AttendanceTests
             Shown("Bye Ann", at)
             App.DeviceSay("desk 0000009999")
             Assert.True(App.Logged("No employee has card 0000009999"))
+            File.WriteAllText(Employees, "[]") 'Ann is gone
+            Refresh("t0ken")
+            App.DeviceSay("desk 0000007101")
+            Assert.True(App.Logged("No employee has card 0000007101"))
         Finally
             Tick(False)
         End Try

@@ -78,12 +78,15 @@ Public Class ConsoleTests
     Public Sub OutputSetsShowsAndAfterTimeoutClearsReaderOutputs()
         Connect()
         Dim Start = App.DeviceLines.Count
-        Console.Send("<output><reader>1</reader><green>on</green><relay1>on</relay1><relay2>off</relay2><relay3>off</relay3><relay4>off</relay4><timeout>1</timeout></output>")
+        Dim Out = "<output><reader>1</reader><green>on</green><relay1>on</relay1><relay2>off</relay2><relay3>off</relay3><relay4>off</relay4><timeout>1</timeout></output>"
+        Console.Send(Out)
+        Console.Send(Out.Replace(">1</r", ">2</r").Replace(">1</t", ">2</t"))
         Assert.True(App.DeviceSaid("reader 01 outputs 0x11", 5, Start))
         Assert.True(App.WaitFor(Function() AppFixture.LedColor(m.IndicatorGreen.Image) = AppFixture.Green AndAlso
             AppFixture.LedColor(m.OutLED1.Image) = AppFixture.Green AndAlso AppFixture.LedColor(m.OutLED2.Image) <> AppFixture.Green))
         Assert.False(App.DeviceSaid("reader 01 outputs 0x00", 0.5, Start))
         Assert.True(App.DeviceSaid("reader 01 outputs 0x00", 5, Start))
+        Assert.True(App.DeviceSaid("reader 02 outputs 0x00", 5, Start))
     End Sub
 
     <Fact>

@@ -50,6 +50,10 @@ Public Class FuelomatTests
                                                 Assert.True(Listed(w, "System Replay ERASED!"))
                                                 Assert.True(console.Got("<key><reader>3</reader><value>FMT1234</value></key>|<key><reader>12</reader><value>FMTABC77</value></key>|"))
                                                 Assert.True(Listed(w, "No records found"))
+                                                w.Invoke(Sub() w.ComboComFuelomat.SelectedIndex = w.ComboComFuelomat.Items.Add("/dev/ttyUSB9"))
+                                                Assert.Equal(AppFixture.Red, AppFixture.LedColor(w.Invoke(Function() w.FuelomatLED.Image)))
+                                                w.Invoke(Sub() w.ComboComFuelomat.SelectedItem = Port)
+                                                Assert.Equal(AppFixture.Green, AppFixture.LedColor(w.Invoke(Function() w.FuelomatLED.Image)))
                                             End Sub)
             End Using
         Finally

@@ -84,6 +84,7 @@ Public Class MySqlTests
         Put("T5a.xml", 5)
         Put("broken.xml", 11, Change:=Function(x) x.Remove(60))
         Put("T12.xml", 12, Change:=Function(x) x.Replace("<Product>Αμόλυβδη 95</Product>", ""))
+        Process.Start("ln", "-s none " & Path.Combine(Dir, "gone.xml")).WaitForExit() 'listed, but no file there
         Connect()
         Dim shown = 0
         App.Run(Sub()
@@ -92,7 +93,7 @@ Public Class MySqlTests
                     Folder_transactions = Dir
                 End Sub)
         App.Click(m.Button1)
-        Assert.Equal(13, shown)
+        Assert.Equal(14, shown)
         Assert.Equal(10L, Sql("select count(*) from transactions"))
         Assert.Equal(5L, Sql("select count(*) from transactions where Tagnumber is null"))
         Assert.Equal("2|2|Αμόλυβδη 95|20.50|35.87|28.93|6.94|24.00|3|1|2024-05-06 10:20:30|1.749|1.411|4|123456789|ΙΚΑ1234|77|K5",
@@ -100,7 +101,7 @@ Public Class MySqlTests
                          "Price,PriceClean,Tank,VatNumber,LicensePlate,Tagnumber,Code) from transactions where TransSeqNum=2"))
         Dim left = Directory.GetFiles(Dir).Select(Function(n) Path.GetFileName(n)).OrderBy(Function(n) n, StringComparer.Ordinal).ToArray
         Assert.StartsWith("Duplicate_T5", left(0))
-        Assert.Equal({"Error_T12.xml", "Error_broken.xml"}, left.Skip(1))
+        Assert.Equal({"Error_T12.xml", "Error_broken.xml", "gone.xml"}, left.Skip(1))
     End Sub
 
     <Fact>

@@ -59,6 +59,7 @@ Public Class UsbTests
     Public Sub SetReaderChangesAddressAndTimeout()
         Assert.Equal("Response OK!", SetReader("2", "5", "5"))
         Assert.True(App.DeviceSaid("reader 02 address 05 timeout 5"))
+        Assert.Equal("", SetReader("", "5", "5"))
         SetReader("5", "2", "20") 'back
     End Sub
 
