@@ -71,7 +71,7 @@ Partial Public Class FrmMain
 
             If Not client.Connected() Then
                 ConnectionStatus("Disconnected")
-                client.Close()
+                DoDisconnect()
             End If
 
         End If
