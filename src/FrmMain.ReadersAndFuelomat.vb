@@ -836,9 +836,9 @@ OUTTIME:
 
         DoLiveWorkList()
         If Emlp.working Then
-            WebSerice.GetConnection("live_working", Card)
+            WebService.GetConnection("live_working", Card)
         Else
-            WebSerice.GetConnection("add_attendance", Card)
+            WebService.GetConnection("add_attendance", Card)
         End If
 
     End Sub

@@ -287,7 +287,7 @@ Partial Public Class FrmMain
     ''' </summary>
     Private Sub GetRFIDUsers()
         OnlineAttendance.Image = My.Resources.ledCornerOrange
-        Dim response As String = WebSerice.GetConnection("getuserslist", "0000000000")
+        Dim response As String = WebService.GetConnection("getuserslist", "0000000000")
         Debug.Print(response)
         If WebRequestOk = False Then
             OnlineAttendance.Image = My.Resources.ledCornerRed

@@ -3,7 +3,7 @@ Imports System.IO
 Imports System.Net
 Imports System.Text
 
-Module WebSerice
+Module WebService
 
     Public Function GetConnection(INSTRUCTION As String, Optional key As String = "0000000000") As Object
         Dim response As HttpWebResponse 'Gives the response from site
