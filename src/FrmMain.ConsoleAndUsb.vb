@@ -477,7 +477,7 @@ Partial Public Class FrmMain
 
     End Sub
 
-    Private Sub Form1_SizeChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.SizeChanged
+    Private Sub FrmMain_SizeChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.SizeChanged
 
         If WindowState = FormWindowState.Minimized Then
             Me.Hide()
@@ -489,7 +489,7 @@ Partial Public Class FrmMain
 
     End Sub
 
-    Private Sub Form1_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub FrmMain_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
 
         Me.Hide()
 
@@ -512,13 +512,13 @@ Partial Public Class FrmMain
         End Try
     End Sub
 
-    Private Sub OpenRFIDFormToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OpenRFIDForm.Click
+    Private Sub OpenRFIDForm_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OpenRFIDForm.Click
         Me.Show()
         Me.Focus()
         WindowState = FormWindowState.Normal
     End Sub
 
-    Private Sub Form1_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
+    Private Sub FrmMain_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
         Try
 
             DoDisconnect()
@@ -573,7 +573,7 @@ Partial Public Class FrmMain
         SaveSetting("RFID_Terminal", "StartUp", "TextBoxChoice", TextBoxChoice.Text)
     End Sub
 
-    Private Sub NotifyIcon1_MouseDoubleClick_1(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles NotifyIcon1.MouseDoubleClick
+    Private Sub NotifyIcon1_MouseDoubleClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles NotifyIcon1.MouseDoubleClick
         Me.Show()
         Me.Focus()
         WindowState = FormWindowState.Normal
@@ -638,7 +638,7 @@ Partial Public Class FrmMain
     Private Sub FuelomatPass_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles FuelomatPass.TextChanged
         SaveSetting("RFID_Terminal", "StartUp", "FuelomatPass", FuelomatPass.Text)
     End Sub
-    Private Sub CheckFuelomat_CheckedChanged_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckFuelomat.CheckedChanged
+    Private Sub CheckFuelomat_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckFuelomat.CheckedChanged
 
         SaveSetting("RFID_Terminal", "StartUp", "CheckFuelomat", CheckFuelomat.Checked)
 
@@ -731,7 +731,7 @@ Partial Public Class FrmMain
         SaveSetting("RFID_Terminal", "StartUp", "ComboComFuelomat", ComboComFuelomat.SelectedIndex)
         SerialFuelomat.Close() 'an open port's name can't be changed
         SerialFuelomat.PortName = ComboComFuelomat.SelectedItem
-        If CheckFuelomat.Checked Then CheckFuelomat_CheckedChanged_1(CheckFuelomat, e) 'opens the new port
+        If CheckFuelomat.Checked Then CheckFuelomat_CheckedChanged(CheckFuelomat, e) 'opens the new port
     End Sub
 
     Private Sub SerialFuelomat_ErrorReceived(ByVal sender As System.Object, ByVal e As System.IO.Ports.SerialErrorReceivedEventArgs) Handles SerialFuelomat.ErrorReceived
@@ -740,7 +740,7 @@ Partial Public Class FrmMain
 
     End Sub
 
-    Private Sub Button2_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
+    Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
         Send_Key_to_Console(TextTest.Text, TextIDTest.Text)
     End Sub
 

@@ -32,7 +32,7 @@ Public Class AppTests
         App.Run(Sub() m.OpenRFIDForm.PerformClick())
         Assert.True(App.Run(Function() m.Visible))
         App.Run(Sub() m.Close())
-        App.CallHandler("NotifyIcon1_MouseDoubleClick_1", Nothing, Nothing)
+        App.CallHandler("NotifyIcon1_MouseDoubleClick", Nothing, Nothing)
         Assert.True(App.Run(Function() m.Visible))
         Dim w = AppFixture.StartWindow()
         Dim ended As New ManualResetEventSlim
