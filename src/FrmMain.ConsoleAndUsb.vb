@@ -28,13 +28,13 @@ Partial Public Class FrmMain
                 CheckConnect.Password_enable = CheckPassword.Checked
                 CheckConnect.Password = TextPassword.Text
 
-                Dim pingserver As New XmlSerializerNamespaces()
-                pingserver.Add("", "")
+                Dim EmptyNamespaces As New XmlSerializerNamespaces()
+                EmptyNamespaces.Add("", "")
 
                 Dim xs As New XmlSerializer(CheckConnect.GetType())
                 Dim writer As New StringWriter()
 
-                xs.Serialize(writer, CheckConnect, pingserver)
+                xs.Serialize(writer, CheckConnect, EmptyNamespaces)
                 Xping = writer.ToString()
             Else
                 Xping = "<connect>" ' v2.0.3.5
@@ -404,7 +404,7 @@ Partial Public Class FrmMain
     Private Sub BackgroundWorkerFTDI_DoWork(ByVal sender As System.Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles BackgroundWorkerFTDI.DoWork
 
         Dim USB_Device As String
-        Dim FTDI_Number As String = ""
+        Dim FTDI_Description As String = ""
         Dim FTDI_serial As String = ""
 
 
@@ -417,14 +417,14 @@ Partial Public Class FrmMain
             ' when no devices are connected to USB
 
             For A = 1 To TotalDevices ' For number of connected FTDI devices
-                FTDI_Number = Nothing
+                FTDI_Description = Nothing
                 FTDI_serial = Nothing
 
-                Call GetDescription(A - 1, FTDI_Number)
+                Call GetDescription(A - 1, FTDI_Description)
                 Call modMyFTDI.GetSerialNumber(A - 1, FTDI_serial)
 
                 If LongUSBDescr Then
-                    USB_Device = FTDI_Number & " - Serial nr. = " & FTDI_serial
+                    USB_Device = FTDI_Description & " - Serial nr. = " & FTDI_serial
 
                     If Me.InvokeRequired Then
                         Me.Invoke(New WriteTextSafe(Sub() WriteLongMessage("USB Devices", "found USB Device: " & USB_Device)))
@@ -435,7 +435,7 @@ Partial Public Class FrmMain
                     LongUSBDescr = True
                 End If
 
-                If FTDI_Number = "SELTATRO RFID" AndAlso FTDI_serial = "00000002" Then ' If RFID Terminal Reader
+                If FTDI_Description = "SELTATRO RFID" AndAlso FTDI_serial = "00000002" Then ' If RFID Terminal Reader
 
                     If InitFTDI(A - 1, 100, 9600) = True Then
                         If OpenDeviceNr(A - 1, lngHandle_terminal) = "FT_OK" Then
@@ -451,7 +451,7 @@ Partial Public Class FrmMain
                         End If
                     End If
 
-                ElseIf FTDI_Number = "SELTATRO RFID" AndAlso FTDI_serial = "00000010" AndAlso CheckOfficeRFID.Checked = True Then  ' If RFID Desctop Reader
+                ElseIf FTDI_Description = "SELTATRO RFID" AndAlso FTDI_serial = "00000010" AndAlso CheckOfficeRFID.Checked = True Then  ' If RFID Desctop Reader
 
                     If InitFTDI(A - 1, 5, 9600) = True Then
                         If OpenDeviceNr(A - 1, lngHandle_InReader) = "FT_OK" Then ' v2.0.3.1

@@ -200,8 +200,8 @@ Partial Public Class FrmMain
         Dim strNewAddr As String
         Dim strNewTimeOut As String
 
-        Dim sendedbytes As Long
-        Dim datasent As String
+        Dim BytesRead As Long
+        Dim Reply As String
 
         Dim BytesAvailable As Integer
 
@@ -223,19 +223,19 @@ Partial Public Class FrmMain
 
                 BytesAvailable = 9
 
-                datasent = Space(BytesAvailable)
+                Reply = Space(BytesAvailable)
 
                 Dim tDelay As DateTime = Date.Now.AddMilliseconds(300)
 
                 Do Until Date.Now >= tDelay
                     Application.DoEvents()
                     'Get data from buffer
-                    FTDI_Describe = ReadData(CLng(lngHandle_terminal), datasent, Len(datasent), sendedbytes)
-                    If sendedbytes >= 17 Then Exit Do
+                    FTDI_Describe = ReadData(CLng(lngHandle_terminal), Reply, Len(Reply), BytesRead)
+                    If BytesRead >= 17 Then Exit Do
                 Loop
 
-                If Check_CRC(datasent, BytesAvailable) Then
-                    If Mid(datasent, 1, 2) = Chr(2) & "U" And Mid(datasent, 5, 3) = "OK!" Then
+                If Check_CRC(Reply, BytesAvailable) Then
+                    If Mid(Reply, 1, 2) = Chr(2) & "U" And Mid(Reply, 5, 3) = "OK!" Then
                         ToolStripStatusLabel1.Text = "Response OK!"
                         ToolStripStatusLabel1.BackColor = Color.MediumSpringGreen
                     Else
@@ -549,8 +549,8 @@ OUTTIME:
 
     Public Function FMFirstReplay() As Boolean
 
-        Dim SendedBytes As Long
-        Dim FTSerialport As String = Nothing
+        Dim BytesRead As Long
+        Dim FTStatus As String = Nothing
 
         'Ensure that any other thread send anything
         'Initialize Fuelomat interface
@@ -572,11 +572,11 @@ OUTTIME:
 
             Application.DoEvents()
 
-            FTSerialport = ReadData(CLng(lngHandle_Fulomat), SerialBuffer, Len(SerialBuffer), SendedBytes)
+            FTStatus = ReadData(CLng(lngHandle_Fulomat), SerialBuffer, Len(SerialBuffer), BytesRead)
 
-            If FTSerialport = "FT_OK" Then
+            If FTStatus = "FT_OK" Then
 
-                If SendedBytes = 2 Then
+                If BytesRead = 2 Then
 
                     If SerialBuffer = "w%" Then
                         FMFirstReplay = True
@@ -598,9 +598,9 @@ OUTTIME:
             ToolStripStatusLabel1.Text = "Fuelomat Replay " & FmWatch.ElapsedMilliseconds.ToString & "S: " & FmWatch.ElapsedMilliseconds.ToString & "ms"
         End If
 
-        If FTSerialport = "FT_OK" Then
+        If FTStatus = "FT_OK" Then
 
-            If SendedBytes = 2 Then
+            If BytesRead = 2 Then
 
                 If SerialBuffer = "w%" Then
                     FMFirstReplay = True
@@ -618,8 +618,8 @@ OUTTIME:
     Public Function FMSerialGet(ByRef Bytes As Integer) As String
 
         Dim FmReceive As New Stopwatch
-        Dim sent As Long
-        Dim FTSerialport As String = Nothing
+        Dim BytesRead As Long
+        Dim FTStatus As String = Nothing
 
         Dim SerialBuffer As String = Space(Bytes)
 
@@ -629,7 +629,7 @@ OUTTIME:
         FmReceive.Start()
 
         ' Read the first batch of data
-        FTSerialport = ReadData(CLng(lngHandle_Fulomat), SerialBuffer, Len(SerialBuffer), sent)
+        FTStatus = ReadData(CLng(lngHandle_Fulomat), SerialBuffer, Len(SerialBuffer), BytesRead)
 
         FmReceive.Stop()
 
@@ -640,10 +640,10 @@ OUTTIME:
             ToolStripStatusLabel1.Text = "FmReceive " & FmReceive.ElapsedMilliseconds.ToString & "ms"
         End If
 
-        If FTSerialport = "FT_OK" Then
+        If FTStatus = "FT_OK" Then
             FMSerialGet = SerialBuffer
         Else
-            FMSerialGet = FTSerialport
+            FMSerialGet = FTStatus
         End If
 
     End Function

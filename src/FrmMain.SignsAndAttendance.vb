@@ -16,19 +16,19 @@ Partial Public Class FrmMain
     ''' </summary>
     Private Sub BackgroundWorkerMySql_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles BackgroundWorkerMySql.DoWork
         If BRW_mySQL_Index = "ScanAllFile" Then
-            Dim call1 As MethodInvoker = AddressOf Global.RFID_terminal.MySQL.ScanAllFile
-            If InvokeRequired Then Invoke(call1) Else call1.Invoke()
+            Dim ScanCall As MethodInvoker = AddressOf Global.RFID_terminal.MySQL.ScanAllFile
+            If InvokeRequired Then Invoke(ScanCall) Else ScanCall.Invoke()
         ElseIf BRW_mySQL_Index = "OpenConnection" Then
-            Dim call2 As MethodInvoker = AddressOf Global.RFID_terminal.MySQL.MySQLconnect
-            Dim call3 As MethodInvoker = AddressOf Global.RFID_terminal.MySQL.CreateTable
+            Dim ConnectCall As MethodInvoker = AddressOf Global.RFID_terminal.MySQL.MySQLconnect
+            Dim CreateTableCall As MethodInvoker = AddressOf Global.RFID_terminal.MySQL.CreateTable
             If InvokeRequired Then
-                Invoke(call2)
-                Invoke(call3)
+                Invoke(ConnectCall)
+                Invoke(CreateTableCall)
                 ' TimerMySql is a Windows Forms timer, so it is enabled on the UI thread.
                 Invoke(CType(Sub() TimerMySql.Enabled = True, MethodInvoker))
             Else
-                call2.Invoke()
-                call3.Invoke()
+                ConnectCall.Invoke()
+                CreateTableCall.Invoke()
                 TimerMySql.Enabled = True
             End If
         End If
@@ -120,10 +120,10 @@ Partial Public Class FrmMain
         TextBoxTest.Text = "Replay..."
         ' The test succeeds only if the reply contains Chr(2) & "U". The raw reply is then shown.
         Dim msg = Chr(&H1) & "U" & Chr(170) & Format(AddressOfDisplay, "00") & Chr(210) & Chr(4)
-        Dim sst = SentToDisplay(msg, 11)
-        If sst.Contains(Chr(2) & "U") = True Then
+        Dim Reply = SentToDisplay(msg, 11)
+        If Reply.Contains(Chr(2) & "U") = True Then
             ButtonTestDisplay.BackColor = Color.SpringGreen
-            TextBoxTest.Text = sst
+            TextBoxTest.Text = Reply
         Else
             ButtonTestDisplay.BackColor = Color.Red
         End If
@@ -135,8 +135,8 @@ Partial Public Class FrmMain
         Dim NewAddressOfDisplay = CInt(TextBoxNewAdd.Text)
         Dim msg = Chr(&H1) & "U" & Chr(170) & Format(AddressOfDisplay, "00") & Chr(177) &
                   Format(NewAddressOfDisplay, "00") & Chr(4)
-        Dim sst = SentToDisplay(msg, 9)
-        If sst.Contains("OK!") = True Then
+        Dim Reply = SentToDisplay(msg, 9)
+        If Reply.Contains("OK!") = True Then
             ButtonSetDisplay.BackColor = Color.SpringGreen
         Else
             ButtonSetDisplay.BackColor = Color.Red

@@ -237,8 +237,8 @@ Module MySQL
             Dim dataView As DataView = New DataView(dataSet.Tables(0))
 
             '            ----------- Check Mandatory Values------------
-            Dim FpID = dataView(0).Item("TransSeqNum").ToString
-            Dim GradeID = UTF8(dataView(0).Item("Product"))
+            Dim TransSeqNum = dataView(0).Item("TransSeqNum").ToString
+            Dim Product = UTF8(dataView(0).Item("Product"))
 
             '            ----------- Create SQL code------------
             If dataSet.Tables(0).Columns.Count = 16 Then

@@ -156,26 +156,26 @@ Public Module Publics
     ''' of a 32-bit register. The packet must have at least one character; an empty string makes
     ''' Packet_str(0) throw.
     ''' </summary>
-    Public Function Generate_CRC(ByVal PacketWithCRC As String) As Integer
+    Public Function Generate_CRC(ByVal Packet As String) As Integer
         Dim CRC_REF As Integer = &H80050000
         Dim CRC As UInt16
         Dim ChangeData As Integer
         Dim InsideIndex As Integer
-        Dim _len_ As Integer
-        _len_ = Len(PacketWithCRC)
+        Dim PacketLength As Integer
+        PacketLength = Len(Packet)
         ' An odd length gets a leading Chr(0) so the data splits into 16-bit words. A leading zero
         ' byte leaves this zero-start CRC unchanged.
-        If _len_ Mod 2 = 1 Then
-            PacketWithCRC = Chr(0) & PacketWithCRC
-            _len_ += 1
+        If PacketLength Mod 2 = 1 Then
+            Packet = Chr(0) & Packet
+            PacketLength += 1
         End If
-        Dim Packet_str = PacketWithCRC.ToCharArray()
+        Dim Packet_str = Packet.ToCharArray()
         ChangeData = Asc(Packet_str(0))
         ChangeData = ChangeData << 8
         ChangeData = ChangeData Or Asc(Packet_str(1))
         ChangeData = ChangeData << 16
 
-        For index = 2 To _len_ - 2 Step 2
+        For index = 2 To PacketLength - 2 Step 2
             CRC = Asc(Packet_str(index))
             CRC = CRC << 8
             CRC = CRC Or Asc(Packet_str(index + 1))
@@ -211,16 +211,16 @@ Public Module Publics
     ''' </summary>
     Public Function Received_Answer(ByRef InComWaitBytes As Integer, ByRef TimeOut As Integer) As String
         Dim InCom_Buffer As String
-        Dim NewLng As Long
+        Dim BytesRead As Long
         InCom_Buffer = Space(InComWaitBytes)
         Dim WaitDateTime As Date
         WaitDateTime = DateTime.Now.AddMilliseconds(TimeOut)
         While DateTime.Now < WaitDateTime 'Если за время таймаута приняли ожидаемое количество байт, дальше не считываем
             Application.DoEvents()
-            FTDI_Describe = ReadData(lngHandle_terminal, InCom_Buffer, Len(InCom_Buffer), NewLng)
-            If NewLng >= InComWaitBytes Then Exit While
+            FTDI_Describe = ReadData(lngHandle_terminal, InCom_Buffer, Len(InCom_Buffer), BytesRead)
+            If BytesRead >= InComWaitBytes Then Exit While
         End While
-        If NewLng >= InComWaitBytes AndAlso Check_CRC(InCom_Buffer, NewLng) Then
+        If BytesRead >= InComWaitBytes AndAlso Check_CRC(InCom_Buffer, BytesRead) Then
             Received_Answer = InCom_Buffer
         Else
             ' A timeout and a bad CRC both return this exact text, so callers must compare against
@@ -234,19 +234,19 @@ Public Module Publics
     ''' <returns></returns>
     Public Function TerminalAnswerOK(ByRef ID As Integer) As Boolean
         ' 9 bytes are Chr(2), "U", a two-digit ID and "OK!" (7 bytes), plus 2 CRC bytes.
-        Dim TancLevel As Integer = 9 ' Size of Answer from Terminal
-        Dim NewLng As Long
-        Dim InCom_Buffer As String = Space(TancLevel)
+        Dim AnswerSize As Integer = 9 ' Size of Answer from Terminal
+        Dim BytesRead As Long
+        Dim InCom_Buffer As String = Space(AnswerSize)
         Dim WaitDateTime As Date
         WaitDateTime = DateTime.Now.AddMilliseconds(100) 'с учетом плавающих коммуникации
         While DateTime.Now < WaitDateTime 'Если за время таймаута приняли ожидаемое количество байт, дальше не считываем
             Application.DoEvents()
-            FTDI_Describe = ReadData(lngHandle_terminal, InCom_Buffer, Len(InCom_Buffer), NewLng)
-            If NewLng >= TancLevel Then Exit While
+            FTDI_Describe = ReadData(lngHandle_terminal, InCom_Buffer, Len(InCom_Buffer), BytesRead)
+            If BytesRead >= AnswerSize Then Exit While
         End While
 
-        If NewLng >= TancLevel Then
-            If Check_CRC(InCom_Buffer, NewLng) Then
+        If BytesRead >= AnswerSize Then
+            If Check_CRC(InCom_Buffer, BytesRead) Then
                 ' Format(ID, "00") pads the ID; an ID of 5 must be answered as "05".
                 If InCom_Buffer.Contains(Chr(2) & "U" & Format(ID, "00") & "OK!") = True Then
                     Return True

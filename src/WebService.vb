@@ -46,9 +46,9 @@ Module WebService
             request.ContentType = "application/x-www-form-urlencoded"
             request.ContentLength = message.Length
             request.CookieContainer = CookieContainer
-            Dim randStream As Stream = request.GetRequestStream
-            randStream.Write(message, 0, message.Length)
-            randStream.Close()
+            Dim requestStream As Stream = request.GetRequestStream
+            requestStream.Write(message, 0, message.Length)
+            requestStream.Close()
 
             'Get the respose from the web page'
 
