@@ -55,10 +55,10 @@ Partial Public Class FrmMain
 
                 If client.Connected Then Send_TCP_Message(Xping)
 
-                Remote_server_connectet = True
+                Remote_server_connected = True
 
             Catch ex As Exception
-                Remote_server_connectet = False
+                Remote_server_connected = False
                 WriteLongMessage("Connecting to server", "Error: " & ex.Message)
             End Try
 
@@ -81,7 +81,7 @@ Partial Public Class FrmMain
     Private Sub BackgroundWorker2_RunWorkerCompleted(ByVal sender As System.Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BackgroundWorker2.RunWorkerCompleted
         If BackgroundWorker2_type = "connect_server" Then
 
-            If Remote_server_connectet Then
+            If Remote_server_connected Then
                 btnsend.Enabled = True
                 btnconnect.Enabled = False
                 btndisconnect.Enabled = True
@@ -101,7 +101,7 @@ Partial Public Class FrmMain
                 TerminalForm.LabelState.Text = "Online"
 
                 Auto_Ping = True
-                Auto_PIng_Count = 0
+                Auto_Ping_Count = 0
 
             Else
                 ToolStripStatusLabel2.Text = "Server not response..."
@@ -151,11 +151,11 @@ Partial Public Class FrmMain
 
             If Auto_Ping = False And CheckPointCheck.Checked = False Then
 
-                Auto_PIng_Count += 1
+                Auto_Ping_Count += 1
 
-                If Auto_PIng_Count >= 5 Then
+                If Auto_Ping_Count >= 5 Then
 
-                    Auto_PIng_Count = 0
+                    Auto_Ping_Count = 0
 
                     ConnectionStatus("Disconnected")
 
@@ -204,7 +204,7 @@ Partial Public Class FrmMain
         Else
 
             If Message = "Connected" Then
-                Remote_server_connectet = True
+                Remote_server_connected = True
                 btndisconnect.Visible = True
                 btnconnect.Height = 36
                 btnconnect.Top = 9
@@ -217,7 +217,7 @@ Partial Public Class FrmMain
             ElseIf Message = "Disconnected" Then
                 btndisconnect.Visible = False
                 btnconnect.Enabled = True
-                Remote_server_connectet = False
+                Remote_server_connected = False
                 ToolStripConsole.Image = My.Resources.ledCornerRed
 
                 TerminalForm.PictureBoxOn.Image = (My.Resources.red_light)

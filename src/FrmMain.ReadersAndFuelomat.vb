@@ -547,7 +547,7 @@ OUTTIME:
 
     End Sub
 
-    Public Function FMFirstReplay() As Boolean
+    Public Function FMFirstReply() As Boolean
 
         Dim BytesRead As Long
         Dim FTStatus As String = Nothing
@@ -579,7 +579,7 @@ OUTTIME:
                 If BytesRead = 2 Then
 
                     If SerialBuffer = "w%" Then
-                        FMFirstReplay = True
+                        FMFirstReply = True
                         Exit Function
                     End If
 
@@ -603,7 +603,7 @@ OUTTIME:
             If BytesRead = 2 Then
 
                 If SerialBuffer = "w%" Then
-                    FMFirstReplay = True
+                    FMFirstReply = True
                     Exit Function
                 End If
 
@@ -611,7 +611,7 @@ OUTTIME:
 
         End If
 
-        FMFirstReplay = False
+        FMFirstReply = False
 
     End Function
 
@@ -681,12 +681,12 @@ OUTTIME:
 
         If CheckAttendance.Checked Then
 
-            If EmplMessageTimout.IsRunning Then
-                I = EmplMessageTimout.Elapsed.Seconds
+            If EmplMessageTimeout.IsRunning Then
+                I = EmplMessageTimeout.Elapsed.Seconds
                 If I > 10 Then
                     If SendMessageToReader(1, 1, EmplMainMessage.LCDLine1) Then
                         EmplMainMessage.Enable = False
-                        EmplMessageTimout.Stop()
+                        EmplMessageTimeout.Stop()
                     End If
                 End If
 
@@ -705,8 +705,8 @@ OUTTIME:
                             If Emlp.LCDmessage Then
                                 If SendMessageToReader(Emlp.LastReader, 1, Emlp.LCDLine1) Then
                                     Emlp.LCDmessage = False
-                                    EmplMessageTimout.Reset()
-                                    EmplMessageTimout.Start()
+                                    EmplMessageTimeout.Reset()
+                                    EmplMessageTimeout.Start()
                                 End If
                             End If
                         Next
@@ -744,7 +744,7 @@ OUTTIME:
                         Got_RFID(reader - 1) = card
                         LastRFIDTime(reader - 1) = Now
                     ElseIf Mid(answer, 5, 1) = "K" Then
-                        Dim pressed As String = ConverPressedKey(CInt(Val(Mid(answer, 6, 10))))
+                        Dim pressed As String = ConvertPressedKey(CInt(Val(Mid(answer, 6, 10))))
                         If pressed IsNot Nothing Then found.Add(Tuple.Create(reader, pressed, False))
                     End If
 

@@ -102,7 +102,7 @@ Partial Public Class FrmMain
                     ' two-digit address, a command byte, any data, then Chr(4).
                     Dim msg = Chr(&H1) & "U" & Chr(170) & Format(DisplayNum, "00") & Chr(193) & TankPrice.ToString("0000") &
                       Chr(4)
-                    If SentToDisplay(msg, 9).Contains("OK!") Then
+                    If SendToDisplay(msg, 9).Contains("OK!") Then
                         DataGridDisplays.Rows(TableLine - 1).Cells(3).Style.BackColor = Color.LightGreen
                     Else
                         DataGridDisplays.Rows(TableLine - 1).Cells(3).Style.BackColor = Color.Red
@@ -120,7 +120,7 @@ Partial Public Class FrmMain
         TextBoxTest.Text = "Replay..."
         ' The test succeeds only if the reply contains Chr(2) & "U". The raw reply is then shown.
         Dim msg = Chr(&H1) & "U" & Chr(170) & Format(AddressOfDisplay, "00") & Chr(210) & Chr(4)
-        Dim Reply = SentToDisplay(msg, 11)
+        Dim Reply = SendToDisplay(msg, 11)
         If Reply.Contains(Chr(2) & "U") = True Then
             ButtonTestDisplay.BackColor = Color.SpringGreen
             TextBoxTest.Text = Reply
@@ -135,7 +135,7 @@ Partial Public Class FrmMain
         Dim NewAddressOfDisplay = CInt(TextBoxNewAdd.Text)
         Dim msg = Chr(&H1) & "U" & Chr(170) & Format(AddressOfDisplay, "00") & Chr(177) &
                   Format(NewAddressOfDisplay, "00") & Chr(4)
-        Dim Reply = SentToDisplay(msg, 9)
+        Dim Reply = SendToDisplay(msg, 9)
         If Reply.Contains("OK!") = True Then
             ButtonSetDisplay.BackColor = Color.SpringGreen
         Else
@@ -149,7 +149,7 @@ Partial Public Class FrmMain
     ''' call. Any timeout, CRC mismatch or exception gives "Error...", which never matches the "OK!"
     ''' or Chr(2) &amp; "U" checks that callers make.
     ''' </summary>
-    Private Function SentToDisplay(ByRef packet As String, ReceiveBytes As Integer) As String
+    Private Function SendToDisplay(ByRef packet As String, ReceiveBytes As Integer) As String
         Dim BytesReceived_Long As Long
         Try
             SendSerial(packet)

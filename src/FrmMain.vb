@@ -39,7 +39,7 @@ Partial Public Class FrmMain
     ''' <summary>
     ''' An Integer starts at 0, so the fail count begins clear on each run.
     ''' </summary>
-    Public Auto_PIng_Count As Integer '//ping counter How many ping fail then close connection
+    Public Auto_Ping_Count As Integer '//ping counter How many ping fail then close connection
     Public Received_Ping As String '// Recives ping answer
     'socket var 
     Dim PacketServer As String
@@ -47,7 +47,7 @@ Partial Public Class FrmMain
     ''' A Boolean starts False, so the form begins in the not-connected state until something sets
     ''' this flag.
     ''' </summary>
-    Public Remote_server_connectet As Boolean ' Flag for connected, no connected
+    Public Remote_server_connected As Boolean ' Flag for connected, no connected
     Public LostConnectionLog As Boolean
     'MY SQL
     Public MySQLFirstScan As Boolean

@@ -66,7 +66,7 @@ Public Module Publics
     End Class
 
     Public EmplMainMessage As New EmploeesMainMessage
-    Public EmplMessageTimout As New Stopwatch
+    Public EmplMessageTimeout As New Stopwatch
     'Статичный Мастер ключ , Светодиоды - синхронизируются в ПК, Звук - находятся в Платах
     Public Master_key As String = "MASTER_KEY_PLACEHOLDER"
     Public Class EmploeesMainMessage
@@ -87,7 +87,7 @@ Public Module Publics
     ''' The key codes are not contiguous. Any code not listed, such as 11, 12, 14 or 15, returns
     ''' Nothing.
     ''' </summary>
-    Public Function ConverPressedKey(Key As Integer) As String
+    Public Function ConvertPressedKey(Key As Integer) As String
         Select Case Key
             Case 0
                 Return "0"
