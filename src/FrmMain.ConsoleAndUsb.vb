@@ -594,7 +594,7 @@ Partial Public Class FrmMain
 
         FolderBrowserDialog1.ShowDialog()
 
-        Folder_transactions = FolderBrowserDialog1.SelectedPath.ToString
+        Folder_transactions = FolderBrowserDialog1.SelectedPath
 
         ' Neo path gia watcher
         FileSystemWatcher1.Path = Folder_transactions
@@ -658,7 +658,7 @@ Partial Public Class FrmMain
                 Threading.Thread.Sleep(100)
 
             Catch ex As Exception
-                WriteLongMessage("fueloMat ComPort", ex.Message.ToString)
+                WriteLongMessage("fueloMat ComPort", ex.Message)
                 FuelomatLED.Image = My.Resources.ledCornerRed
 
             End Try
@@ -681,7 +681,7 @@ Partial Public Class FrmMain
                 End If
 
             Catch ex As Exception
-                WriteLongMessage("XML Instruction", ex.Message.ToString)
+                WriteLongMessage("XML Instruction", ex.Message)
 
             End Try
         End If

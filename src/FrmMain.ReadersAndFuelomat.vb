@@ -301,11 +301,9 @@ Partial Public Class FrmMain
 
     Private Sub CheckReader_Checked(sender As Object, e As EventArgs)
 
-        Dim intCount As Integer
         Dim i As Integer
 
-        intCount = CInt(checkReader.LongCount)
-        For i = 1 To intCount
+        For i = 1 To checkReader.Count
             SaveSetting("RFID_Terminal", "StartUp", "CheckReader" & CStr(i - 1), checkReader(i - 1).Checked)
         Next
 
@@ -336,8 +334,6 @@ Partial Public Class FrmMain
     End Sub
 
     Private Sub WriteListFuelo(Message As String)
-
-        Dim Txt As String = Format(Now, "HH:mm:ss")
 
         If InvokeRequired Then
 

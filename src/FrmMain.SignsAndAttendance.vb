@@ -248,7 +248,7 @@ Partial Public Class FrmMain
                 Return False
             End If
         Catch ex As Exception
-            WriteLongMessage("Sending to Reader", ex.Message.ToString())
+            WriteLongMessage("Sending to Reader", ex.Message)
             ToolStripUSB.Image = My.Resources.ledCornerRed
             Terminal_USB_Busy = False
             Return False
@@ -331,8 +331,7 @@ Partial Public Class FrmMain
                 live_workers.Add(New liveemploee With {.em_code = row.em_code, .in_time = Format(row.in_time, "HH:mm:ss")})
             End If
         Next
-        Dim response = JsonConvert.SerializeObject(live_workers)
-        File.WriteAllText(SettingsFolder & "live_workers.txt", response)
+        File.WriteAllText(SettingsFolder & "live_workers.txt", JsonConvert.SerializeObject(live_workers))
     End Sub
 
     Private Sub TestButt_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TestButt.Click

@@ -68,7 +68,7 @@ Module MySQL
 
         Catch ex As Exception
             FrmMain.LedMySQLServer.Image = My.Resources.ledCornerOrange
-            FrmMain.WriteLongMessage("MySQL", ex.Message.ToString)
+            FrmMain.WriteLongMessage("MySQL", ex.Message)
             Exit Sub
         End Try
     End Sub
@@ -103,7 +103,7 @@ Module MySQL
                 FrmMain.WriteLongMessage("MySQL", "Table Successfully Created")
             Catch ex As MySqlException
 
-                FrmMain.WriteLongMessage("MySQL", ex.Message.ToString)
+                FrmMain.WriteLongMessage("MySQL", ex.Message)
                 Exit Sub
             End Try
 #End Region
@@ -193,11 +193,11 @@ Module MySQL
                 Case "Duplicate"
                     ' RenameFile takes only the new name, so the file stays in the same folder,
                     ' and the prefix keeps ScanAllFile from picking it up again.
-                    My.Computer.FileSystem.RenameFile(File, "Duplicate_" + Finfo.Name.ToString)
+                    My.Computer.FileSystem.RenameFile(File, "Duplicate_" + Finfo.Name)
                     Exit Sub
 
                 Case "Error"
-                    My.Computer.FileSystem.RenameFile(File, "Error_" + Finfo.Name.ToString)
+                    My.Computer.FileSystem.RenameFile(File, "Error_" + Finfo.Name)
                     FrmMain.WriteLongMessage("MySQL", "Find error in file " + Finfo.Name)
                     Exit Sub
 
@@ -226,7 +226,7 @@ Module MySQL
         Try
             reader = XmlReader.Create(File, New XmlReaderSettings())
         Catch ex As IOException ' still held by its writer, or gone since the folder was listed
-            FrmMain.WriteLongMessage("MySQL", ex.Message.ToString)
+            FrmMain.WriteLongMessage("MySQL", ex.Message)
             Return "Server_Error"
         End Try
         Dim values As String() = Nothing
@@ -253,7 +253,7 @@ dataView(0).Item("MoneyEuVat").ToString, dataView(0).Item("VatPerc").ToString, d
 
 
         Catch ex As Exception
-            FrmMain.WriteLongMessage("MySQL", ex.Message.ToString)
+            FrmMain.WriteLongMessage("MySQL", ex.Message)
             reader.Close()
             Return "Error"
         End Try
@@ -274,7 +274,7 @@ dataView(0).Item("MoneyEuVat").ToString, dataView(0).Item("VatPerc").ToString, d
             ' The unique index on TransSeqNum is what makes a repeated record fail here, and it is
             ' recognised only by the message text.
             If ex.Message.Contains("Duplicate entry") Then Return "Duplicate"
-            FrmMain.WriteLongMessage("MySQL", "Recording File: " + ex.Message.ToString)
+            FrmMain.WriteLongMessage("MySQL", "Recording File: " + ex.Message)
             Return "Server_Error"
         End Try
 
