@@ -678,8 +678,7 @@ OUTTIME:
         If CheckAttendance.Checked Then
 
             If EmplMessageTimeout.IsRunning Then
-                I = EmplMessageTimeout.Elapsed.Seconds
-                If I > 10 Then
+                If EmplMessageTimeout.Elapsed.Seconds > message_timeout Then
                     If SendMessageToReader(1, 1, EmplMainMessage.LCDLine1) Then
                         EmplMainMessage.Enable = False
                         EmplMessageTimeout.Stop()

@@ -30,7 +30,7 @@ Public Module Publics
 
     Public Folder_transactions As String
     ''' <summary>
-    ''' Таймер до выхода из программы 
+    ''' Seconds an employee's greeting stays on a reader's display before the main message comes back
     ''' </summary>
     Public Const message_timeout As Integer = 10
     Public Class ReceivedRFID
