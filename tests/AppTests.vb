@@ -1,4 +1,4 @@
-'Issue 2: the window, the log, the tray and the settings of the last run.
+'The window, the log, the tray and the settings of the last run.
 <Collection("App")>
 Public Class AppTests
     Inherits AppTestBase

@@ -1,4 +1,4 @@
-'Issue 9: staff attendance against the web application (its stand-in on PortBase + 20).
+'Staff attendance against the web application (its stand-in on PortBase + 20).
 <Collection("App")>
 Public Class AttendanceTests
     Implements IDisposable

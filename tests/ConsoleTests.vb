@@ -1,4 +1,4 @@
-'Issue 5: the console link: connect, disconnect, pings, the console's instructions.
+'The console link: connect, disconnect, pings, the console's instructions.
 <Collection("App")>
 Public Class ConsoleTests
     Inherits AppTestBase

@@ -1,4 +1,4 @@
-'Issue 8: Fuelomat records over the serial port (a stand-in linked at Port) to the console; its settings.
+'Fuelomat records over the serial port (a stand-in linked at Port) to the console; its settings.
 <Collection("App")>
 Public Class FuelomatTests
     Private ReadOnly App As AppFixture

@@ -1,6 +1,6 @@
 Imports MySql.Data.MySqlClient
 
-'Issue 7: the console's transaction XML files archived into MySQL.
+'The console's transaction XML files archived into MySQL.
 <Collection("App")>
 Public Class MySqlTests
     Inherits AppTestBase

@@ -1,7 +1,7 @@
 Imports System.Net
 Imports System.Net.Sockets
 
-'Issue 4: scanning sends cards and keys to the console; the desk reader; the Fuelomat branch.
+'Scanning sends cards and keys to the console; the desk reader; the Fuelomat branch.
 <Collection("App")>
 Public Class ScanTests
     Inherits AppTestBase

@@ -1,4 +1,4 @@
-'Issue 6: the LED signs table and the console's prices on the signs.
+'The LED signs table and the console's prices on the signs.
 <Collection("App")>
 Public Class SignsTests
     Inherits AppTestBase

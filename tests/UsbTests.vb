@@ -1,7 +1,7 @@
 Imports System.Net
 Imports System.Net.Sockets
 
-'Issue 3: USB converters, reader settings, LED signs, data monitor.
+'USB converters, reader settings, LED signs, data monitor.
 <Collection("App")>
 Public Class UsbTests
     Inherits AppTestBase
