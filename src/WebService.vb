@@ -9,7 +9,6 @@ Module WebService
         Dim response As HttpWebResponse 'Gives the response from site
         Dim reader As StreamReader      'Gives the response from site in stream form
         Dim html_feed As String         'Will have to parse this to extract important section of html content
-        Dim encoding As New ASCIIEncoding
         Dim postData As New StringBuilder
         postData.Append("user=terminal_user&")
         postData.Append("token=" & FrmMain.TokenTextBox.Text & "&")
